@@ -1,0 +1,555 @@
+Imports System.Guid
+Imports System.Runtime.InteropServices.Marshal
+Imports WebFunction.CacheFunction
+Imports WebFunction.LogFileFunction
+Imports CacheActiveX
+
+Partial Public Class CommonModel
+
+    ''' <summary>
+    ''' Flutter共通データセット処理
+    ''' </summary>
+    ''' <param name="sessionId">セッションID</param>
+    ''' <param name="terminalId">端末連番</param>
+    ''' <param name="paraData">データ</param>
+    ''' <returns>任意のデータ</returns>
+    ''' <remarks></remarks>
+    Public Function SetFlutterCommonData(ByVal sessionId As String, ByVal terminalId As String, paraData As List(Of String)) As Integer
+        ' 1 means the data was passed to the cache, and 0 means connection failure or an
+        ' exception.
+        Dim ret As Integer = 1
+        Dim ConnectManager = New CacheFunction
+        ' A failed connection returns 0 before the Try. Nothing is logged and DisConnectCache is
+        ' not called on this path.
+        If Not ConnectManager.ConnectCache(sessionId, terminalId) Then
+            ret = 0
+            Return ret
+        End If
+
+        Dim RetData As New Syslist
+        Dim m As New Object
+        Dim cls As New LogFileFunction
+        Try
+            Dim wMap As New Syslist
+            ' paraData must hold at least five entries, because indexes 0 to 4 are read with no
+            ' count check. Fewer entries throw inside the Try, which logs the error and returns 0.
+            ' Entries past index 4 are never sent.
+            wMap.Add(paraData(0))
+            wMap.Add(paraData(1))
+            wMap.Add(paraData(2))
+            wMap.Add(paraData(3))
+            wMap.Add(paraData(4))
+            ' Class methods of Wk.FlutterWork are called through the object this returns. It is
+            ' released in the Finally.
+            m = ConnectManager.Factory.Static("Wk.FlutterWork")
+            ' This is a late-bound call on Object. The method name and argument types are resolved
+            ' only at run time, so a name mismatch shows up as an exception in the Catch.
+            m.SaveFlutterCommonData(sessionId, wMap)
+
+        Catch ex As Exception
+            ' Errors from this method are logged under the label SaveFlutterWorkData, not
+            ' SetFlutterCommonData.
+            cls.WriteLog(terminalId, LogFileFunction.LogType.ErrorLog, "CommonModel", "SaveFlutterWorkData", ex.ToString)
+            ret = 0
+        Finally
+            ConnectManager.ReleaseObject(RetData)
+            ConnectManager.ReleaseObject(m)
+            ConnectManager.DisConnectCache(terminalId)
+            If Not (cls Is Nothing) Then
+                cls = Nothing
+            End If
+
+        End Try
+
+        Return ret
+    End Function
+
+
+    ''' <summary>
+    ''' Flutter共通データ取得処理
+    ''' </summary>
+    ''' <param name="piSessionId">セッションID</param>
+    ''' <param name="piTerminalId">端末連番</param>
+    ''' <param name="paramList">key</param>
+    ''' <returns>任意のデータ</returns>
+    ''' <remarks></remarks>
+    Public Function GetFlutterCommonData(ByVal piSessionId As String, ByVal piTerminalId As String, paramList As List(Of String)) As List(Of String)
+        'オブジェクト
+        Dim cls As New LogFileFunction
+
+        Dim ConnectManager As New CacheFunction
+        Dim m As New Object
+        Dim RetData As New Syslist
+        Dim ReturnList As New List(Of String)
+
+        Try
+            ' Here the connect check sits inside the Try. On failure, Exit Try still runs the
+            ' Finally, so DisConnectCache is called even though no connection was made.
+            If Not ConnectManager.ConnectCache(piSessionId, piTerminalId) Then
+                cls.WriteLog(piTerminalId, LogFileFunction.LogType.ErrorLog, _
+                             "CommonModel", "GetFlutterWorkData", "接続エラー")
+                Exit Try
+            End If
+
+            Dim wMap As New Syslist
+            Dim ui As Integer
+            ' An empty paramList sends an empty key list. A paramList of Nothing throws and yields
+            ' an empty result.
+            For ui = 0 To paramList.Count - 1
+                wMap.Add(paramList(ui))
+            Next
+
+            m = ConnectManager.Factory.Static("Wk.FlutterWork")
+            RetData = m.GetFlutterCommonData(piSessionId, wMap)
+            ' RetData is read as 1-based, items 1 through Count. Starting at 0 or stopping at
+            ' Count - 1 would shift or drop entries.
+            For ui = 1 To RetData.Count
+                ReturnList.Add(RetData(ui))
+            Next
+        Catch ex As Exception
+            '例外エラー
+            ReturnList = New List(Of String)
+            ' Log entries for this method use the label GetFlutterWorkData.
+            cls.WriteLog(piTerminalId, LogFileFunction.LogType.ErrorLog,
+                         "CommonModel", "GetFlutterWorkData", ex.Message & ex.ToString)
+        Finally
+            ConnectManager.DisConnectCache(piTerminalId)
+            If m IsNot Nothing Then
+                ConnectManager.ReleaseObject(m)
+            End If
+
+            If RetData IsNot Nothing Then
+                ConnectManager.ReleaseObject(RetData)
+            End If
+            cls = Nothing
+            ConnectManager = Nothing
+        End Try
+
+        ' This is never Nothing. On any failure it is an empty list.
+        Return ReturnList
+    End Function
+
+
+
+    ''' <summary>
+    ''' Flutter共通データセット処理
+    ''' </summary>
+    ''' <param name="sessionId">セッションID</param>
+    ''' <param name="terminalId">端末連番</param>
+    ''' <param name="key">キー</param>
+    ''' <param name="value">バリュー</param>
+    ''' <returns>任意のデータ</returns>
+    ''' <remarks></remarks>
+    Public Function setFlutterMapData(ByVal sessionId As String, ByVal terminalId As String, key As String, value As String) As Integer
+        ' 1 means the value was passed to the cache, and 0 means connection failure or an
+        ' exception.
+        Dim ret As Integer = 1
+        Dim ConnectManager = New CacheFunction
+        If Not ConnectManager.ConnectCache(sessionId, terminalId) Then
+            ret = 0
+            Return ret
+        End If
+
+        Dim RetData As New Syslist
+        Dim m As New Object
+        Dim wRetInt As Integer
+        Dim cls As New LogFileFunction
+        Try
+            m = ConnectManager.Factory.Static("Wk.FlutterWork")
+            ' ret reports only connection and exception outcomes. The value returned by
+            ' SetFlutterMapData does not change it.
+            wRetInt = m.SetFlutterMapData(sessionId, key, value)
+
+        Catch ex As Exception
+            ' Errors from this method are also logged under SaveFlutterWorkData.
+            cls.WriteLog(terminalId, LogFileFunction.LogType.ErrorLog, "CommonModel", "SaveFlutterWorkData", ex.ToString)
+            ret = 0
+        Finally
+            ConnectManager.ReleaseObject(m)
+            ConnectManager.DisConnectCache(terminalId)
+            If Not (cls Is Nothing) Then
+                cls = Nothing
+            End If
+
+        End Try
+
+        Return ret
+    End Function
+
+
+    ''' <summary>
+    ''' Flutter共通データ取得処理
+    ''' </summary>
+    ''' <param name="piSessionId">セッションID</param>
+    ''' <param name="piTerminalId">端末連番</param>
+    ''' <param name="key">キー</param>
+    ''' <returns>任意のデータ</returns>
+    ''' <remarks></remarks>
+    Public Function GetFlutterMapData(ByVal piSessionId As String, ByVal piTerminalId As String, key As String) As String
+        'オブジェクト
+        Dim cls As New LogFileFunction
+
+        Dim m As New Object
+        Dim ReturnList As New List(Of String)
+        ' String.Empty comes back on connection failure, on an exception, or when the stored value
+        ' is empty. These cases cannot be told apart.
+        Dim RetValue As String = String.Empty
+        Dim ConnectManager As New CacheFunction
+
+        Try
+            If Not ConnectManager.ConnectCache(piSessionId, piTerminalId) Then
+                cls.WriteLog(piTerminalId, LogFileFunction.LogType.ErrorLog, _
+                             "CommonModel", "GetFlutterWorkData", "接続エラー")
+                Exit Try
+            End If
+
+            m = ConnectManager.Factory.Static("Wk.FlutterWork")
+            RetValue = m.GetFlutterMapData(piSessionId, key)
+        Catch ex As Exception
+            '例外エラー
+            ReturnList = New List(Of String)
+            cls.WriteLog(piTerminalId, LogFileFunction.LogType.ErrorLog,
+                         "CommonModel", "GetFlutterWorkData", ex.Message & ex.ToString)
+        Finally
+            ConnectManager.DisConnectCache(piTerminalId)
+            If m IsNot Nothing Then
+                ConnectManager.ReleaseObject(m)
+            End If
+
+            If ReturnList IsNot Nothing Then
+                ConnectManager.ReleaseObject(ReturnList)
+            End If
+            cls = Nothing
+            ConnectManager = Nothing
+        End Try
+
+        Return RetValue
+    End Function
+
+    ''' <summary>
+    ''' CSS情報取得処理
+    ''' </summary>
+    ''' <param name="piTerminalId">端末</param>
+    ''' <param name="piSessionId">セッションID</param>
+    ''' <param name="piSubId">画面ID</param>
+    ''' <param name="piItemId">項目ID</param>
+    ''' <returns>CSS情報</returns>
+    ''' <remarks></remarks>
+    Public Function GetMstCSS(ByVal piTerminalId As String, _
+                                         ByVal piSessionId As String, _
+                                         ByVal piSubId As String, _
+                                          ByVal piItemId As String) As String
+
+        Dim retCss As String = String.Empty
+
+        Dim cls As New LogFileFunction
+        Dim cntr As Object = Nothing
+        Dim RetData As New Syslist
+        Dim setData As String
+        Dim setCnt As Integer = 0
+
+        Dim ConnectManager As New CacheFunction
+        If Not ConnectManager.ConnectCache(piSessionId, piTerminalId) Then
+            ' On connection failure the caller gets the numeric error code as a string instead of
+            ' CSS text. Callers cannot tell the two apart by type.
+            retCss = CStr(ConnectManager.ErrorHandle)
+            Return retCss
+        End If
+
+        Try
+            cntr = ConnectManager.Factory.Static("Mst.CSS")
+            RetData = cntr.GetClassInfo(piSubId, piItemId)
+            ' Entries are joined with "|". For example, "a", "b", "c" gives "a|b|c", and an empty
+            ' RetData gives String.Empty. An entry that itself contains "|" splits wrongly on the
+            ' caller's side.
+            For Each setData In RetData
+                setCnt = setCnt + 1
+                ' The first entry is taken as is, so the result has no leading separator.
+                If setCnt = 1 Then
+                    retCss = setData
+                Else
+                    retCss = retCss & "|" & setData
+                End If
+            Next
+
+        Catch ex As Exception
+            ' retCss is not cleared here, so an exception partway through the loop returns the
+            ' entries joined so far.
+            cls.WriteLog(piTerminalId, LogFileFunction.LogType.ErrorLog, _
+                              "CommonModel", "GetMstCSS", ex.ToString)
+        Finally
+            ConnectManager.ReleaseObject(cntr)
+            ConnectManager.ReleaseObject(RetData)
+            ConnectManager.DisConnectCache(piTerminalId)
+            If Not (cls Is Nothing) Then
+                cls = Nothing
+            End If
+        End Try
+
+        Return retCss
+    End Function
+End Class
+'==============================================================================
+'   [クラス名]  LoginCheckResultModel クラス
+'       共通Model - Ver7.0L30
+'   [機能]
+'       ユーザ及びセッションカウンタの正当性チェック結果
+'   [備考]
+'
+'==============================================================================
+Public Class LoginCheckResultModel
+    ''' <summary>
+    ''' 0 is the default error code. Callers get a non-null ErrMsgInfo without setting one.
+    ''' </summary>
+    Property ErrorHandle As Integer = 0                 ' エラーコード
+    Property ErrMsgInfo As New MessageInfo              ' エラーメッセージ情報
+End Class
+
+'==============================================================================
+'   [クラス名]  MenuResultModel クラス
+'       共通Model - Ver7.0L40
+'   [機能]
+'       利用可能メニュー一覧取得の結果（ログイン情報）
+'   [備考]
+'
+'==============================================================================
+Public Class MenuResultModel
+    Property UserName As String = String.Empty            ' ユーザ名
+    Property MenuItemCount As Integer = 0               ' メニュー項目数
+    ''' <summary>
+    ''' This is a public field with no initializer, so it is Nothing until set. MenuItemCount is not
+    ''' derived from its length and must be kept in step by whoever fills it.
+    ''' </summary>
+    Public MenuInfo As MenuInfoModel()                  ' メニュー情報
+    Property LoginCheckResult As New LoginCheckResultModel          ' ユーザ及びセッションカウンタの正当性チェック結果
+End Class
+
+'==============================================================================
+'   [クラス名]  MenuInfoModel クラス
+'       共通Model - Ver7.0L40
+'   [機能]
+'       メニュー情報
+'   [備考]
+'
+'==============================================================================
+Public Class MenuInfoModel
+    Property MenuItem As String = String.Empty            ' メニュー項目ID
+    Property MenuName As String = String.Empty            ' メニュー名（格納画面名）
+    Property FontSize As Integer = 0                    ' フォントサイズ
+    Property IconType As String = String.Empty            ' アイコン種別
+    Property CallType As Integer = 0                    ' コール種別
+    Property CallFunction As String = String.Empty        ' 機能名
+    Property Parameter As String = String.Empty           ' パラメータ
+    Property ProgramTitle As String = String.Empty        ' プログラム名称
+    Property MultiFlg As Integer = 0                    ' 複数起動フラグ
+
+End Class
+
+'==============================================================================
+'   [クラス名]  FormLayoutResultModel クラス
+'       共通Model - Ver7.0L60
+'   [機能]
+'       画面項目情報取得の結果（画面項目情報）
+'   [備考]
+'
+'==============================================================================
+Public Class FormLayoutResultModel
+    Property TopLocation As Integer = 0                 ' TOP位置
+    Property LeftLocation As Integer = 0                ' LEFT位置
+    Property HeightSize As Integer = 0                  ' 高さ
+    Property WidthSize As Integer = 0                   ' 幅
+    Property FormState As Integer = 0                   ' 表示状態
+    ''' <summary>
+    ''' OtherInfo has no initializer, so it starts as Nothing, unlike the other string members.
+    ''' </summary>
+    Property OtherInfo As String                        ' その他情報
+    Property LoginCheckResult As New LoginCheckResultModel          ' ユーザ及びセッションカウンタの正当性チェック結果
+End Class
+
+'==============================================================================
+'   [クラス名]  OutputFileResultModel クラス
+'       共通Model - Ver7.3D10
+'   [機能]
+'       出力ファイル取得の結果（出力ファイル情報）
+'   [備考]
+'
+'==============================================================================
+Public Class OutputFileResultModel
+    Property ClientFilePath As String = String.Empty        ' ダウンロード先ファイルパス
+    Property TempFileURL As String = String.Empty           ' 一時ファイルURL
+    Property LoginCheckResult As New LoginCheckResultModel          ' ユーザ及びセッションカウンタの正当性チェック結果
+End Class
+
+
+'==============================================================================
+'   [クラス名]  PatientBaseInfoResultModel クラス
+'       共通Model - Ver7.3H05
+'   [機能]
+'       キャッシュ患者基本情報取得の結果（患者基本情報）
+'
+'   [備考]
+'
+'==============================================================================
+''' <summary>
+''' キャッシュ患者基本情報取得の結果
+''' </summary>
+''' <remarks></remarks>
+Public Class PatientBaseInfoResultModel
+    Property PatientId As String = String.Empty                                     '患者ID
+    Property PatientKanaName As String = String.Empty                               '患者カナ氏名
+    Property PatientKanjiName As String = String.Empty                              '患者漢字氏名
+    Property KaretAge As String = String.Empty                                      'カルテ内年齢
+    Property Age As String = String.Empty                                           '年齢
+    Property KarteBirthDay As String = String.Empty                                 'カルテ内生年月日
+    Property BirthDay As String = String.Empty                                      '生年月日
+    Property Sex As String = String.Empty                                           '性別区分
+    Property PatientPhoto As String = String.Empty                                  '患者写真
+    Property KarteAboType As String = String.Empty                                  'カルテ内ABO式血液型
+    Property AboType As String = String.Empty                                       'ABO式血液型
+    Property RhType As String = String.Empty                                        'RH式血液型
+    Property KarteBloodType As String = String.Empty                                'カルテ内血液型
+    Property BloodType As String = String.Empty                                     '血液型
+    Property OtherBloodType As String = String.Empty                                'その他血液型
+    Property KarteBloodTypeClass As String = String.Empty                           'カルテ内血液型コード
+    Property BloodTypeClass As String = String.Empty                                '血液型コード
+    Property OtherBloodTypeClass As String = String.Empty                           'その他の血液型コード
+    Property RetState As String = String.Empty                                      'リターンコード
+End Class
+
+'==============================================================================
+'   [クラス名]  ProcessingResultModel クラス
+'       共通Model - Ver7.3H05
+'   [機能]
+'       処理結果（処理結果）
+'
+'   [備考]
+'
+'==============================================================================
+''' <summary>
+''' 処理結果
+''' </summary>
+''' <remarks></remarks>
+Public Class ProcessingResultModel
+    ''' <summary>
+    ''' 0 is the default error code, and ErrMsgInfo is created with the object.
+    ''' </summary>
+    Property ErrorHandle As Integer = 0     '共通エラーコード
+    Property ErrMsgInfo As New MessageInfo  'エラーメッセージ情報
+End Class
+
+
+'==============================================================================
+'   [クラス名]  LayoutResultModel クラス
+'       共通Model - Ver7.4D05
+'   [機能]
+'       レイアウト取得の結果（レイアウト）
+'
+'   [備考]
+'
+'==============================================================================
+Public Class LayoutResultModel
+    Property LayoutName As String       'レイアウト名称
+    Property TopLocation As Integer     '画面表示位置（TOP）
+    Property LeftLocation As Integer    '画面表示位置（LEFT）
+    Property HeightSize As Integer      '画面表示位置（縦）
+    Property WidthSize As Integer       '画面表示位置（横）
+    Property WindowStatus As Integer    '状態
+    Property OtherInfo As String        'その他情報
+    Property LoginCheckResult As LoginCheckResultModel 'ユーザ及びセッションカウンタの正当性チェック結果
+
+    ''' <summary>
+    ''' The defaults are set here rather than by initializers. LoginCheckResult is never Nothing
+    ''' after construction.
+    ''' </summary>
+    Public Sub New()
+        With Me
+            .LayoutName = String.Empty
+            .TopLocation = 0
+            .LeftLocation = 0
+            .HeightSize = 0
+            .WidthSize = 0
+            .WindowStatus = 0
+            .OtherInfo = String.Empty
+            .LoginCheckResult = New LoginCheckResultModel
+        End With
+    End Sub
+End Class
+
+'==============================================================================
+'   [クラス名]  UsageHistoryResultModel クラス
+'       共通Model - Ver7.4Q10
+'   [機能]
+'   　　　履歴画面情報一覧取得の結果
+'
+'   [備考]
+'
+'==============================================================================
+Public Class UsageHistoryResultModel
+    Property RowCount As Integer = 0                                ' 一覧件数
+    Property ItemCode As String = String.Empty                      '履歴項目コード
+    Property ItemName As String = String.Empty                      '履歴項目名称
+    Property LoginCheckResult As New LoginCheckResultModel          ' ユーザ及びセッションカウンタの正当性チェック結果
+End Class
+
+'==============================================================================
+'   [クラス名]  PostClassResultModel クラス
+'       共通Model - Ver7.4N00
+'   [機能]
+'           職種一覧情報取得
+'
+'   [備考]　
+'
+'==============================================================================
+Public Class PostClassResultModel
+    ''' <summary>
+    ''' This public field backs RowCount, so a write to either one changes both.
+    ''' </summary>
+    Public _RowCount As Integer                                      '件数'
+    Property RowCount As Integer
+        Get
+            Return _RowCount
+        End Get
+        Set(value As Integer)
+            _RowCount = value
+        End Set
+    End Property
+    Property PostCode As String = String.Empty                      '職種コード'
+    Property PostName As String = String.Empty                      '職種名'
+    Property PostSName As String = String.Empty                     '職種略称'
+    Property PostSName2 As String = String.Empty                    '職種略称2'
+    Property LimitStartDate As Integer = 0                          'データリミット開始日'
+    Property LimitEndDate As Integer = 0                            'データリミット終了日'
+    Property HospitalNo As String = String.Empty                      '施設ID'
+    Property LoginCheckResult As New LoginCheckResultModel          ' ユーザ及びセッションカウンタの正当性チェック結果
+
+End Class
+
+Public Class MessageInfoModel
+    Property ErrorHandle As Integer                             ' エラーコード
+    Property ErrMsgInfo As MessageInfo                ' エラーメッセージ情報
+    ''' <summary>
+    ''' The defaults describe a normal error message in black with one "OK" button. Captions 1 and 2
+    ''' are cleared.
+    ''' </summary>
+    Public Sub New()
+        With Me
+            .ErrorHandle = 0
+            .ErrMsgInfo = New MessageInfo
+            With .ErrMsgInfo
+                .MsgId = String.Empty
+                .Message = String.Empty
+                .FontSize = MessageInfo.FontSizeType.Normal
+                .FontColor = MessageInfo.FontColorType.Black
+                .Icon = MessageInfo.IconType.Err
+                .BottonCount = 1
+                ' Indexes 0 to 2 are written, so BottonCaption must already have at least three
+                ' slots.
+                .BottonCaption(0) = "OK"
+                .BottonCaption(1) = String.Empty
+                .BottonCaption(2) = String.Empty
+                .MessageType = MessageInfo.MsgType.Normal
+                .BottonFocus = 1
+            End With
+        End With
+    End Sub
+End Class
