@@ -51,6 +51,14 @@ Public Class CacheFunction
     'Imサーバー用メインCacheオブジェクト
     Private _ImFactory As CacheActiveX.Factory
 
+    Public Sub New()
+    End Sub
+
+    ' The session is handed again to ConnectCache, so it is not kept here.
+    Public Sub New(ByVal sessionId As String)
+        Me.New()
+    End Sub
+
 #Region "プロパティ"
 
     '-----------------------------------------------------------------------
@@ -312,7 +320,7 @@ Public Class CacheFunction
         'Cache Factoryの切断とリリース
         If Not _Factory Is Nothing Then
             _Factory.Disconnect()
-            System.Runtime.InteropServices.Marshal.FinalReleaseComObject(_Factory)
+            ReleaseObject(_Factory)
             _Factory = Nothing
             writeLog.WriteLog(terminalId, _
                               LogFileFunction.LogType.TraceLog, "CacheFunction", _
@@ -650,7 +658,7 @@ Public Class CacheFunction
         'Cache Factoryの切断とリリース
         If Not Me._ImFactory Is Nothing Then
             Me._ImFactory.Disconnect()
-            System.Runtime.InteropServices.Marshal.FinalReleaseComObject(Me._ImFactory)
+            ReleaseObject(Me._ImFactory)
             Me._ImFactory = Nothing
             writeLog.WriteLog(terminalId, _
                               LogFileFunction.LogType.TraceLog, "CacheFunction", _

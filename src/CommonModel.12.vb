@@ -553,3 +553,326 @@ Public Class MessageInfoModel
         End With
     End Sub
 End Class
+
+'==============================================================================
+'   [クラス名]  ResultModel クラス
+'       共通Model
+'   [機能]
+'       処理結果（戻り値とメッセージ情報）
+'   [備考]
+'
+'==============================================================================
+Public Class ResultModel
+    Property Result As String = String.Empty                        ' 戻り値
+    Property MessageInfo As New MessageInfoModel                    ' メッセージ情報
+End Class
+
+'==============================================================================
+'   [クラス名]  AccessLogParaInfo クラス
+'       共通Model
+'   [機能]
+'       AccessLog書込みのパラメータ
+'   [備考]
+'
+'==============================================================================
+Public Class AccessLogParaInfo
+    Property DeviceType As String = String.Empty                    ' デバイス種別
+    Property TerminalId As String = String.Empty                    ' 端末ID
+    Property TerminalIp As String = String.Empty                    ' 端末IP
+    Property UserID As String = String.Empty                        ' ユーザID
+    Property UserAssignCode As String = String.Empty                ' ユーザ所属コード
+    Property PatientId As String = String.Empty                     ' 患者ID
+    Property PatientDepartmentCode As String = String.Empty         ' 患者診療科コード
+    Property FuncCode As String = String.Empty                      ' 機能コード
+    Property InformationType As String = String.Empty               ' 情報種別
+    Property OperationType As String = String.Empty                 ' 操作種別
+    Property InfoId As String = String.Empty                        ' 情報ID
+    Property InfoSeq As String = String.Empty                       ' 情報連番
+    Property InfoSubId As String = String.Empty                     ' 情報サブID
+    Property InfoType As String = String.Empty                      ' 情報タイプ
+    Property InfoDate As String = String.Empty                      ' 情報日付
+    Property InfoTime As String = String.Empty                      ' 情報時刻
+End Class
+
+'==============================================================================
+'   [クラス名]  GeneralReturnDataModel クラス
+'       共通Model
+'   [機能]
+'       汎用の戻り値リスト（コードと名称）
+'   [備考]
+'
+'==============================================================================
+Public Class GeneralReturnDataModel
+    Property GeneralReturnDataList As New List(Of GeneralReturnData) ' 戻り値リスト
+    Property MessageInfo As New MessageInfoModel                    ' メッセージ情報
+End Class
+
+Public Class GeneralReturnData
+    Property MainCode As String = String.Empty                      ' コード
+    Property MainName As String = String.Empty                      ' 名称
+End Class
+
+'==============================================================================
+'   [クラス名]  MessageBoardCount クラス
+'       共通Model
+'   [機能]
+'       メッセージボードアイコン表示情報
+'   [備考]
+'
+'==============================================================================
+Public Class MessageBoardCount
+    Property CountAll As Integer = 0                                ' 全件数
+    Property UnReadCount As String = String.Empty                   ' 未読件数
+    Property IconClass As String = String.Empty                     ' アイコンクラス
+    Property BackGroundColor As String = String.Empty               ' 背景色
+    Property ErrorMessageInfo As New MessageInfoModel               ' メッセージ情報
+End Class
+
+'==============================================================================
+'   [クラス名]  AdmissionDateTime クラス
+'       共通Model
+'   [機能]
+'       患者入院日時
+'   [備考]
+'
+'==============================================================================
+Public Class AdmissionDateTime
+    Property AdmissionDate As String = String.Empty                 ' 入院日
+    Property AdmissionTime As String = String.Empty                 ' 入院時刻
+End Class
+
+'==============================================================================
+'   [クラス名]  LayOutModel クラス
+'       共通Model
+'   [機能]
+'       レイアウト一括保存の1件分
+'   [備考]
+'
+'==============================================================================
+Public Class LayOutModel
+    Property programId As String = String.Empty                     ' プログラムID
+    Property admitClass As String = String.Empty                    ' 入外区分
+    Property layoutCode As String = String.Empty                    ' レイアウトコード
+    Property layoutName As String = String.Empty                    ' レイアウト名称
+    Property ctrl As String = String.Empty                          ' コントロール
+    Property topLocation As Integer = 0                             ' TOP位置
+    Property leftLocation As Integer = 0                            ' LEFT位置
+    Property height As Integer = 0                                  ' 高さ
+    Property width As Integer = 0                                   ' 幅
+    Property windowStatus As Integer = 0                            ' 状態
+    Property otherInfo As String = String.Empty                     ' その他情報
+End Class
+
+'==============================================================================
+'   [クラス名]  ClassItemListResultModel クラス
+'       共通Model
+'   [機能]
+'       汎用分類項目リスト取得の結果
+'   [備考]
+'
+'==============================================================================
+Public Class ClassItemListResultModel
+    Property ClassItemList As New List(Of ClassItem)                ' 分類項目リスト
+    Property ErrorMessageInfo As New MessageInfoModel               ' メッセージ情報
+End Class
+
+Public Class ClassItem
+    Property ItemCode As String = String.Empty                      ' 項目コード
+    Property ItemName As String = String.Empty                      ' 項目名称
+End Class
+
+'==============================================================================
+'   [クラス名]  LockInfoModel クラス
+'       共通Model
+'   [機能]
+'       ロック結果とロック中の利用者情報
+'   [備考]
+'
+'==============================================================================
+Public Class LockInfoModel
+    Inherits MessageInfoModel
+    Property UserId As String = String.Empty                        ' ユーザID
+    Property UserName As String = String.Empty                      ' ユーザ名
+    Property TerminalId As String = String.Empty                    ' 端末ID
+    Property ProcessDate As String = String.Empty                   ' 処理日
+    Property ProcessTime As String = String.Empty                   ' 処理時刻
+End Class
+
+'==============================================================================
+'   [クラス名]  ClassCalendarInfo クラス
+'       共通Model
+'   [機能]
+'       カレンダー情報（1日分）
+'   [備考]
+'
+'==============================================================================
+Public Class ClassCalendarInfo
+    Property CalendarDate As String                                 ' 日付
+    Property HolidayFlg As String                                   ' 休日区分
+    Property HolidayName As String                                  ' 休日名称
+    Property LoginCheckResult As New LoginCheckResultModel          ' ユーザ及びセッションカウンタの正当性チェック結果
+
+    Public Sub New(ByVal calendarDate As String, ByVal holidayFlg As String, ByVal holidayName As String)
+        Me.CalendarDate = calendarDate
+        Me.HolidayFlg = holidayFlg
+        Me.HolidayName = holidayName
+    End Sub
+End Class
+
+'==============================================================================
+'   [クラス名]  InsuranceMasterListModel クラス
+'       共通Model
+'   [機能]
+'       マスタ保険一覧
+'   [備考]
+'
+'==============================================================================
+Public Class InsuranceMasterListModel
+    Property ItemCount As Integer = 0                               ' 件数
+    Property InsuranceMasterInfo As New List(Of InsuranceMasterInfoModel) ' 保険一覧
+    Property MessageInfo As New MessageInfoModel                    ' メッセージ情報
+End Class
+
+Public Class InsuranceMasterInfoModel
+    Property InsuranceCode As String = String.Empty                 ' 保険コード
+    Property InsuranceName As String = String.Empty                 ' 保険名称
+End Class
+
+'==============================================================================
+'   [クラス名]  InsurancePatternListModel クラス
+'       共通Model
+'   [機能]
+'       患者の保険パターン一覧
+'   [備考]
+'
+'==============================================================================
+Public Class InsurancePatternListModel
+    Property InsurancePatternInfo As New List(Of InsurancePatternInfoModel) ' 保険パターン一覧
+    Property MessageInfo As New MessageInfoModel                    ' メッセージ情報
+End Class
+
+Public Class InsurancePatternInfoModel
+    Property InsurancePatternNo As String = String.Empty            ' 保険パターン番号
+    Property InsurancePatternName As String = String.Empty          ' 保険パターン名称
+End Class
+
+'==============================================================================
+'   [クラス名]  ProblemDispNoListModel クラス
+'       共通Model
+'   [機能]
+'       文書のプロブレム表示番号一覧
+'   [備考]
+'
+'==============================================================================
+Public Class ProblemDispNoListModel
+    Property ProblemDispNoList As New List(Of ProblemDispNoModel)   ' 表示番号一覧
+    Property ProblemDispNoListDispFlg As String = String.Empty      ' 表示フラグ
+    Property MessageInfo As New MessageInfoModel                    ' メッセージ情報
+End Class
+
+Public Class ProblemDispNoModel
+    Property ProblemDispNo As String = String.Empty                 ' 表示番号
+    Property ProblemDispNoKey As String = String.Empty              ' キー
+    Property DispType As String = String.Empty                      ' 表示種別
+End Class
+
+Public Class ProblemModel
+End Class
+
+'==============================================================================
+'   [クラス名]  RightFuncList クラス
+'       共通Model
+'   [機能]
+'       アクセス可能な機能項目一覧
+'   [備考]
+'
+'==============================================================================
+Public Class RightFuncList
+    Property RightFuncItems As New List(Of RightFunc)               ' 機能項目一覧
+    Property MessageInfo As New MessageInfoModel                    ' メッセージ情報
+End Class
+
+Public Class RightFunc
+    Property RightCode As String = String.Empty                     ' 機能項目コード
+    Property RightName As String = String.Empty                     ' 機能項目名称
+End Class
+
+'==============================================================================
+'   [クラス名]  RetCountUnReceived クラス
+'       共通Model
+'   [機能]
+'       未受領指示件数
+'   [備考]
+'
+'==============================================================================
+Public Class RetCountUnReceived
+    Property CountUnReceived As Integer = 0                         ' 未受領件数
+    Property ErrorMessageInfo As New MessageInfoModel               ' メッセージ情報
+End Class
+
+'==============================================================================
+'   [クラス名]  PatientAuthenticationInfo クラス
+'       共通Model
+'   [機能]
+'       選択患者と認証台帳
+'   [備考]
+'
+'==============================================================================
+Public Class PatientAuthenticationInfo
+    Property PatientId As String = String.Empty                     ' 患者ID
+    Property Authentication As String = String.Empty                ' 認証台帳
+    Property MessageInfoModel As New MessageInfoModel               ' メッセージ情報
+End Class
+
+'==============================================================================
+'   [クラス名]  AndroidFilePath クラス
+'       共通Model
+'   [機能]
+'       スマートフォンカメラ画像格納フォルダパス
+'   [備考]
+'
+'==============================================================================
+Public Class AndroidFilePath
+    Property IISName As String                                      ' IIS名
+    Property FilePath As String                                     ' ファイルパス
+    Property FileName As String                                     ' ファイル名
+    Property HttpFilePath As String                                 ' HTTPパス
+    Property HttpHeader As String                                   ' HTTPヘッダ
+    Property SaveDate As String                                     ' 保存日付
+End Class
+
+'==============================================================================
+'   [クラス名]  ViewCParameterModel クラス
+'       共通Model
+'   [機能]
+'       ビューア起動パラメータ
+'   [備考]
+'
+'==============================================================================
+Public Class ViewCParameterModel
+    Property ViewURL As String = String.Empty                       ' 起動URL
+    Property ExeParameter As String = String.Empty                  ' 起動パラメータ
+    Property MessageInfo As New MessageInfoModel                    ' メッセージ情報
+End Class
+
+'==============================================================================
+'   [クラス名]  EnviromentSetupDataModel クラス
+'       共通Model
+'   [機能]
+'       環境設定マスタの複数項目値取得の結果
+'   [備考]
+'
+'==============================================================================
+Public Class EnviromentSetupDataModel
+    Property EnviromentSetupList As New List(Of EnviromentSetupItemData) ' 項目リスト
+    Property MessageInfo As New MessageInfoModel                    ' メッセージ情報
+End Class
+
+Public Class EnviromentSetupItemData
+    Property subId As String = String.Empty                         ' サブID
+    Property processId As String = String.Empty                     ' プロセスID
+    Property sectionId As String = String.Empty                     ' セクションID
+    Property itemId As String = String.Empty                        ' アイテムID
+    Property valueNumber As Integer = 1                             ' 取得対象№
+    Property setValue As String = String.Empty                      ' 取得値
+End Class

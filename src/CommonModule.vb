@@ -27,6 +27,9 @@ Module CommonModule
     ''' Numeric message code, unlike the string tags above it.
     ''' </summary>
     Public Const MSG_LOCK = 11
+    ' メッセージマスタ(WebFunction)のエラーID
+    Public Const ERROR16 = 16             ' 権限なし
+    Public Const ERROR99 = 99             ' 例外
 
     ' 入退区分
     Public Const ADMIT_IN = 1

@@ -14,6 +14,7 @@ Public Class LogFileFunction
         ErrorLog = 0
         TraceLog = 1
         OperationLog = 2
+        InfoLog = TraceLog
         DebugLog = 9
     End Enum
 #End Region

@@ -19,6 +19,13 @@ Public Class MessageFunction
         NonMessage
         ParameterError
     End Enum
+    ' メッセージマスタ(WebFunction)のメッセージID
+    Public Enum FunctionError
+        Exception = 99
+    End Enum
+    Public Enum MessageNo
+        DataError = 17
+    End Enum
     Private _MessageInfo As New MessageInfo
     Public ReadOnly Property MessageInfo() As MessageInfo
         Get
