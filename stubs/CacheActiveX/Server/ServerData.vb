@@ -35,7 +35,7 @@ Namespace CacheActiveX.Server
         Private Function Load() As Dictionary(Of String, List(Of String()))
             Dim sections As New Dictionary(Of String, List(Of String()))
             Dim current As List(Of String()) = Nothing
-            Dim dataPath As String = Path.Combine(Path.GetDirectoryName(GetType(ServerData).Assembly.Location), "CacheServerData.txt")
+            Dim dataPath As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CacheServerData.txt")
             For Each line As String In File.ReadAllLines(dataPath)
                 If line.Length = 0 OrElse line.StartsWith("#") Then Continue For
                 If line.StartsWith("[") AndAlso line.EndsWith("]") Then
