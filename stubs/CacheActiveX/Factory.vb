@@ -10,13 +10,10 @@ Namespace CacheActiveX
         Private _options As New Dictionary(Of String, Object)
         Private _transactionLevel As Integer
 
-        Public ReadOnly Property NameSpaceName As String = String.Empty
-
         ' cn_iptcp:host[port]:namespace
         Public Function Connect(ByVal connectString As String) As Boolean
             Dim m As Match = Regex.Match(If(connectString, ""), "^cn_iptcp:([^\[\]:]+)\[(\d+)\]:(\w+)$")
             _connected = m.Success
-            If m.Success Then _NameSpaceName = m.Groups(3).Value
             Return _connected
         End Function
 

@@ -24,13 +24,11 @@ Namespace AdvanceSoftware.ExcelCreator.Xlsx
         Private _sheetCount As Integer
 
         Public Property StreamMode As AdvanceSoftware.ExcelCreator.StreamMode
-        Public Property Version As AdvanceSoftware.ExcelCreator.xlsxVersion
 
         Public Sub CreateBook(ByVal fileName As String, ByVal sheetCount As Integer, ByVal version As AdvanceSoftware.ExcelCreator.xlsxVersion)
             If sheetCount < 1 Then Throw New ArgumentOutOfRangeException(NameOf(sheetCount))
             _fileName = fileName
             _sheetCount = sheetCount
-            Me.Version = version
         End Sub
 
         ' Saves the book when save is True; False drops it and writes nothing.
