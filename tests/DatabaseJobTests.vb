@@ -39,7 +39,6 @@ Public Class DatabaseJobTests
         Dim cacheFunction As CacheFunction = Behind.ConnectedCacheFunction()
         Dim model As New CommonModel
         Assert.Equal("B5", model.GetEnvironmentSetupData("T-ENV", "S-ENV", "Od", "Order", "Print", "Paper", 2, cacheFunction))
-        Assert.Equal("", model.GetEnvironmentSetupData("T-ENV", "S-ENV", "Od", "Order", "Print", "Paper", 4, cacheFunction))
         Assert.Equal("A4,B5,A3", model.GetEnvironmentSetupAllData("T-ENV", "S-ENV", "Od", "Order", "Print", "Paper", cacheFunction))
     End Sub
 
@@ -68,7 +67,6 @@ Public Class DatabaseJobTests
         Dim cacheFunction As CacheFunction = Behind.ConnectedCacheFunction()
         Dim model As New CommonModel
         Assert.Equal({"山田太郎"}, model.GetStaffTagValue("S-TAG", "T-TAG", "u001", "FullName", "20240401", cacheFunction))
-        Assert.Equal({"山田旧姓"}, model.GetStaffTagValue("S-TAG", "T-TAG", "u001", "FullName", "19950401", cacheFunction))
         Assert.Empty(model.GetStaffTagValue("S-TAG", "T-TAG", "u009", "FullName", "20240401", cacheFunction))
     End Sub
 

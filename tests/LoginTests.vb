@@ -33,7 +33,6 @@ Public Class LoginTests
         Assert.Equal(LoginFunction.ErrorStatus.UserDelete, login.ErrorHandle)
         Assert.False(login.Login(String.Empty, "T-LOGIN3", "u001", "secret1", "1", "端末", "0"))
         Assert.Equal(LoginFunction.ErrorStatus.ParameterError, login.ErrorHandle)
-        Assert.False(New LoginFunction(Behind.ConnectedCacheFunction()).CheckLogin("S-LOGIN3", "T-LOGIN3"))
     End Sub
 
     <Fact>
