@@ -45,9 +45,7 @@ Partial Public Class CommonModel
             End If
 
             '引数のカスタムクラスの生成 
-            Dim id As New Guid("61877501-F23B-41B3-AC08-0BC10CDF6707")
-            ' The Syslist is created from its class ID rather than with New.
-            para = Activator.CreateInstance(Type.GetTypeFromCLSID(id))
+            para = New CacheActiveX.Syslist
 
             ' The Syslist is an ordered list with no names, so the order of these Add calls is the
             ' contract. Inserting or reordering a field shifts every field after it.
@@ -316,8 +314,7 @@ Partial Public Class CommonModel
             End If
 
             Dim tmpParamName As String = String.Empty
-            Dim id As New Guid("61877501-F23B-41B3-AC08-0BC10CDF6707")
-            para = Activator.CreateInstance(Type.GetTypeFromCLSID(id))
+            para = New CacheActiveX.Syslist
             para.add(piDate)
             para.add(piTime)
             para.add(piPatientID)

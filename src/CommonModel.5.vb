@@ -1,4 +1,3 @@
-Imports System.Runtime.InteropServices 'GUID用
 Imports System.Security.Cryptography
 Imports WebFunction.ExcelCreator
 
@@ -116,13 +115,9 @@ Partial Public Class CommonModel
         Dim iCnt As Integer = 0
         Dim listResult As New List(Of ClassCalendarInfo)
 
-        Dim argTypeGuid As System.Guid
-
-        argTypeGuid = New System.Guid("61877501-F23B-41B3-AC08-0BC10CDF6707")
-
         ' The parameter list is created before connecting, so it exists even if the connection
         ' fails.
-        sysListParamA = Activator.CreateInstance(Marshal.GetTypeFromCLSID(argTypeGuid))
+        sysListParamA = New CacheActiveX.Syslist
 
         cFunc = New CacheFunction()
 
@@ -145,9 +140,7 @@ Partial Public Class CommonModel
 
         End If
 
-        argTypeGuid = New System.Guid("61877501-F23B-41B3-AC08-0BC10CDF6707")
-
-        sysListRst = Activator.CreateInstance(Marshal.GetTypeFromCLSID(argTypeGuid))
+        sysListRst = New CacheActiveX.Syslist
 
         listA = New Object()
 
@@ -237,9 +230,6 @@ Partial Public Class CommonModel
         Dim strPostClass As String = "5"
         Dim sysList As Object
 
-        Dim argTypeGuid As System.Guid
-        Dim retType As Type
-
         '-----------------------------------------------------
         'クラス生成
         '-----------------------------------------------------
@@ -266,9 +256,7 @@ Partial Public Class CommonModel
             '-----------------------------------------------------
             'パラメータ設定
             '-----------------------------------------------------
-            argTypeGuid = New System.Guid("61877501-F23B-41B3-AC08-0BC10CDF6707")
-            retType = Marshal.GetTypeFromCLSID(argTypeGuid)
-            sysParam = Activator.CreateInstance(retType)
+            sysParam = New CacheActiveX.Syslist
             ' The order of the added values matters: post code first, then base date.
             sysParam.Add(piPostCode)
             sysParam.Add(piBaseDate)
@@ -511,14 +499,7 @@ Partial Public Class CommonModel
             'パラメータの作成
             '------------------------------------------------------
             'リストをSysListに詰替え(Stamp)
-            Dim argType1Str As String
-            Dim argType1Guid As Guid
-            Dim retType1 As Type
-
-            argType1Str = "61877501-F23B-41B3-AC08-0BC10CDF6707"
-            argType1Guid = New Guid(argType1Str)
-            retType1 = Marshal.GetTypeFromCLSID(argType1Guid)
-            stamp = Activator.CreateInstance(retType1)
+            stamp = New CacheActiveX.Syslist
 
             Dim i As Integer
 
@@ -529,14 +510,7 @@ Partial Public Class CommonModel
             Next
 
             'リストをSysListに詰替え(Detail)
-            Dim argType2Str As String
-            Dim argType2Guid As Guid
-            Dim retType2 As Type
-
-            argType2Str = "61877501-F23B-41B3-AC08-0BC10CDF6707"
-            argType2Guid = New Guid(argType2Str)
-            retType2 = Marshal.GetTypeFromCLSID(argType2Guid)
-            detail = Activator.CreateInstance(retType2)
+            detail = New CacheActiveX.Syslist
 
             For i = 0 To detailList.Count - 1
                 detail.Add(detailList.Item(i))

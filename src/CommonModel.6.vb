@@ -65,7 +65,6 @@ Partial Public Class CommonModel
     Dim wkSysList As CacheActiveX.Syslist = Nothing
     Dim wkResult As CacheActiveX.ResultSet = Nothing
     Dim wkRecord() As String
-    Dim wkClass As System.Guid
 
     Try
       ' Exit Try still runs Finally, so disconnect and release happen on this path as well.
@@ -77,10 +76,7 @@ Partial Public Class CommonModel
       End If
 
       '引数のデータをリストに変換
-      wkClass = New System.Guid("61877501-F23B-41B3-AC08-0BC10CDF6707")
-      ' This is the CLSID of the Syslist COM class. Every method here builds its argument list
-      ' from the same value.
-      wkSysList = Activator.CreateInstance(System.Runtime.InteropServices.Marshal.GetTypeFromCLSID(wkClass))
+      wkSysList = New CacheActiveX.Syslist
 
       ' Values are positional and are all passed as strings. The order must match what
       ' Pp.Insurance GetInsurancePattern reads. piNameMergeFlg is "0" unless the caller passes it.
@@ -150,7 +146,6 @@ Partial Public Class CommonModel
     Dim wkSysList As CacheActiveX.Syslist = Nothing
     Dim wkResult As CacheActiveX.ResultSet = Nothing
     Dim wkRecord() As String
-    Dim wkClass As System.Guid
 
     Try
       If wkCache.ConnectCache(piSessionId, piTerminalId) = False Then
@@ -160,8 +155,7 @@ Partial Public Class CommonModel
         Exit Try
       End If
 
-      wkClass = New System.Guid("61877501-F23B-41B3-AC08-0BC10CDF6707")
-      wkSysList = Activator.CreateInstance(System.Runtime.InteropServices.Marshal.GetTypeFromCLSID(wkClass))
+      wkSysList = New CacheActiveX.Syslist
 
       ' The flag is sent as its decimal text, so 1 becomes "1".
       wkSysList.Add(piStampFlg.ToString)
@@ -218,7 +212,6 @@ Partial Public Class CommonModel
     Dim wkResultModel As ProblemDispNoListModel = New ProblemDispNoListModel
     Dim wkLog As New LogFileFunction
     Dim wkCache As New CacheFunction
-    Dim wkClass As System.Guid
     Dim wkSysList As CacheActiveX.Syslist = Nothing
     Dim wkResultList As CacheActiveX.Syslist = Nothing
     Dim wkRecord() As String
@@ -242,8 +235,7 @@ Partial Public Class CommonModel
 
       wkCount = 1
 
-      wkClass = New System.Guid("61877501-F23B-41B3-AC08-0BC10CDF6707")
-      wkSysList = Activator.CreateInstance(System.Runtime.InteropServices.Marshal.GetTypeFromCLSID(wkClass))
+      wkSysList = New CacheActiveX.Syslist
 
       ' Unlike the other methods here, this list also carries session, module and terminal. The
       ' same list is reused for both calls below, so its order serves both.
@@ -342,8 +334,7 @@ Partial Public Class CommonModel
       End If
 
       ' The list is created but nothing is added. It is passed empty as the last argument.
-      Dim wkClass As System.Guid = New System.Guid("61877501-F23B-41B3-AC08-0BC10CDF6707")
-      wkSysList = Activator.CreateInstance(System.Runtime.InteropServices.Marshal.GetTypeFromCLSID(wkClass))
+      wkSysList = New CacheActiveX.Syslist
 
       objSmCreatorLicense = wkCacheFunction.Factory.Static("Mst.SmCreatorLicense")
       ' The result stays an empty string when the connection fails or anything throws. Only a log
@@ -395,8 +386,7 @@ Partial Public Class CommonModel
         End Try
       End If
 
-      Dim wkClass As System.Guid = New System.Guid("61877501-F23B-41B3-AC08-0BC10CDF6707")
-      wkSysList = Activator.CreateInstance(System.Runtime.InteropServices.Marshal.GetTypeFromCLSID(wkClass))
+      wkSysList = New CacheActiveX.Syslist
 
       objSmCreatorLicense = wkCacheFunction.Factory.Static("Mst.RightGroup")
       wkResult = objSmCreatorLicense.GetItemName(piSessionId, piModuleName, piRightGroupCode, wkBaseDate, wkSysList)
@@ -444,8 +434,7 @@ Partial Public Class CommonModel
         wkBaseDate = ""
       End If
 
-      Dim wkClass As System.Guid = New System.Guid("61877501-F23B-41B3-AC08-0BC10CDF6707")
-      wkSysList = Activator.CreateInstance(System.Runtime.InteropServices.Marshal.GetTypeFromCLSID(wkClass))
+      wkSysList = New CacheActiveX.Syslist
 
       ' These values are positional: staff, department, base date.
       wkSysList.Add(piStaffId)
