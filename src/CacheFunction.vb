@@ -218,13 +218,13 @@ Public Class CacheFunction
 
             GetProfileInfo()
 
-            If connectServerName IsNot String.Empty Then
+            If connectServerName <> String.Empty Then
                 _ServerName = connectServerName
             End If
-            If connectPortNo IsNot String.Empty Then
+            If connectPortNo <> String.Empty Then
                 _PortNo = connectPortNo
             End If
-            If connectNameSpace IsNot String.Empty Then
+            If connectNameSpace <> String.Empty Then
                 _NameSpace = connectNameSpace
             End If
 

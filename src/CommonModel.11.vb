@@ -609,11 +609,11 @@ Partial Public Class CommonModel
             call_mt = New Object
             wListData = New CacheActiveX.Syslist
 
-            'データセット
-            For idx = 0 To piItemIdList.Length - 1
-                wListData.Add(piItemIdList(idx))
-            Next
             Try
+                'データセット
+                For idx = 0 To piItemIdList.Length - 1
+                    wListData.Add(piItemIdList(idx))
+                Next
 
                 'SysList作成
                 wSLData = New CacheActiveX.Syslist

@@ -199,8 +199,7 @@ Partial Public Class CommonModel
         Try
 
             ' The defaults describe a one-button error dialog captioned "OK". ErrorHandle 0 with
-            ' an empty message means success. An exception returns whatever retModel holds at that
-            ' point.
+            ' an empty message means success. An exception is logged and returns ErrorHandle 99.
             With retModel
                 .ErrorHandle = 0
                 .ErrMsgInfo = New MessageInfo()
@@ -246,6 +245,9 @@ Partial Public Class CommonModel
 
         Catch ex As Exception
             '本処理失敗
+            Dim logClass As New LogFileFunction
+            logClass.WriteLog(TerminalId, LogFileFunction.LogType.ErrorLog, "CommonModel", "ChangeAPServer", ex.ToString)
+            retModel.ErrorHandle = MessageFunction.FunctionError.Exception
 
         Finally
             cacheFunctionClass.DisConnectCache(TerminalId)
@@ -403,6 +405,7 @@ Partial Public Class CommonModel
             ' models before it have already been sent, and the method returns 0. An empty list
             ' sends nothing and returns 1.
             For Each layoutModel As LayOutModel In lstLayoutModel
+                cacheFunctionClass.ReleaseObject(layoutList)
                 layoutList = New CacheActiveX.Syslist
                 layoutList.Add(layoutModel.programId)
                 layoutList.Add(layoutModel.admitClass)

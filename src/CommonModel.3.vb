@@ -284,13 +284,13 @@ Partial Public Class CommonModel
         ' This length check is the only test the decrypted text passes before it is split.
         If piVal = strDecryptQueryString.Length Then
             Dim int As Integer = strDecryptQueryString.Length - strDecryptQueryString.Replace("&", "").Length
-            Dim strData() As String = strDecryptQueryString.Split("&")
+            Dim strData() As String = strDecryptQueryString.Split(New Char() {"&"c}, StringSplitOptions.RemoveEmptyEntries)
             Dim i As Integer = 0
             Dim strWork() As String
             While i <= strData.Length - 1
-                ' Only the first two pieces are kept, so a value containing "=" is cut at that
-                ' "=". Hashtable.Add throws on a repeated key.
-                strWork = strData(i).Split("=")
+                ' The pair is split at its first "=", so a value may itself contain "=".
+                ' Hashtable.Add throws on a repeated key.
+                strWork = strData(i).Split(New Char() {"="c}, 2)
                 retVal.Add(strWork(0), strWork(1))
                 i = i + 1
             End While

@@ -88,8 +88,8 @@ Partial Public Class CommonModel
                     lo_Post = New PostClassResultModel()
                     With lo_Post
                         ' CInt throws on a non-numeric or empty field, and so do the date fields
-                        ' below. The catch only logs, so the caller gets the rows read so far with
-                        ' no error marker.
+                        ' below. The catch logs it and returns a single element carrying error 99
+                        ' in LoginCheckResult, as a failed connection does.
                         .RowCount = CInt(las_CacRes(0))
                         .PostCode = las_CacRes(1)
                         .PostName = las_CacRes(2)
@@ -108,6 +108,12 @@ Partial Public Class CommonModel
             lo_Result.Close()
         Catch ex As Exception
             lo_LogFunc.WriteLog(terminalId, LogFileFunction.LogType.ErrorLog, "GetPostModel", "GetPost", ex.ToString)
+            lo_Post = New PostClassResultModel()
+            lo_Post.LoginCheckResult.ErrorHandle = MessageFunction.FunctionError.Exception
+            Dim lo_Msg As New MessageFunction(lo_CacheF)
+            lo_Msg.GetMessage(sessionId, terminalId, "WebFunction", lo_Post.LoginCheckResult.ErrorHandle, ex.Message)
+            lo_Post.LoginCheckResult.ErrMsgInfo = lo_Msg.MessageInfo
+            lo_PostList = New List(Of PostClassResultModel) From {lo_Post}
         Finally
             'メモリ開放処理
             lo_CacheF.ReleaseObject(vo_Params)

@@ -136,6 +136,7 @@ Partial Public Class CommonModel
             res.LoginCheckResult.ErrMsgInfo = cFunc.ErrorMessageInfo
 
             listResult.Insert(iCnt, res)
+            cFunc.ReleaseObject(sysListParamA)
             Return listResult
 
         End If

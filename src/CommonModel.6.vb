@@ -418,10 +418,12 @@ Partial Public Class CommonModel
     Dim wkSysList As CacheActiveX.Syslist = Nothing
 
     Try
-      ' On this path only a log entry is written. The returned model carries no error handle, and
-      ' Result keeps its default.
+      ' On this path the connection's error handle and message are returned, and Result keeps its
+      ' default.
       If wkCache.ConnectCache(piSessionId, piTerminalId) = False Then
         wkLog.WriteLog(piTerminalId, LogFileFunction.LogType.ErrorLog, "CommonModel", "GetDepartmentRight", "接続エラー")
+        wkResultModel.MessageInfo.ErrorHandle = wkCache.ErrorHandle
+        wkResultModel.MessageInfo.ErrMsgInfo = wkCache.ErrorMessageInfo
         Exit Try
       End If
 

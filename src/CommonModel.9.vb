@@ -245,7 +245,7 @@ Partial Public Class CommonModel
             If Not cache.ConnectCache(piSessionId, piTerminalId, True) Then
                 Return result
             End If
-            If piDepertmentCode = "" Or Not piDepertmentCode Is Nothing Then
+            If piDepertmentCode <> "" Then
                 '標榜名取得
                 postName = commonTarget.GetPostName(piSessionId, piModuleName, piTerminalId, piDepertmentCode, "")
                 postClass = postName.PostName
@@ -343,6 +343,7 @@ Partial Public Class CommonModel
             End If
             ''トランザクションコミット
             cache.Factory.TransactionCommit()
+            result = 1
 
         Catch ex As Exception
             ' An exception after the transaction started is rolled back here so a partial write is

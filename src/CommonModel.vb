@@ -116,13 +116,14 @@ Partial Public Class CommonModel
             retMsgInfo = oFncPi.MessageInfo
 
         Catch lEx As System.Exception
-            ' 何もしない
+            Dim oLog As New LogFileFunction
+            oLog.WriteLog(terminalId, LogFileFunction.LogType.ErrorLog, "CommonModel", "GetMessageInfo", lEx.ToString)
         Finally
             ' DisConnectCache
             pimCacheFunction.DisConnectCache(terminalId)
         End Try
 
-        ' Exceptions are swallowed. The caller then gets either the defaults set above (error
+        ' Exceptions are logged. The caller then gets either the defaults set above (error
         ' icon, one OK button) or the message already copied from oFncPi.
         Return retMsgInfo
 
@@ -246,7 +247,8 @@ Partial Public Class CommonModel
                             .MenuItem = strResult(1)
                             .MenuName = strResult(2)
                             ' CInt on fields 3, 5 and 9 throws on non-numeric text. The Catch then
-                            ' logs it, and the menu holds only the items read so far.
+                            ' logs it and sets ErrorHandle 99, and the menu holds only the items
+                            ' read so far.
                             .FontSize = CInt(strResult(3))
                             .IconType = strResult(4)
                             .CallType = CInt(strResult(5))
@@ -269,6 +271,7 @@ Partial Public Class CommonModel
         Catch ex As System.Exception
             ' エラー情報をログファイルに書き込み
             no_log.WriteLog(terminalId, LogFileFunction.LogType.ErrorLog, "CommonModel", "GetMenuInfo", ex.ToString)
+            menuData.LoginCheckResult.ErrorHandle = MessageFunction.FunctionError.Exception
 
         Finally
             ' Every object taken from this connection's Factory is released before
@@ -607,12 +610,16 @@ Partial Public Class CommonModel
                 Return retData
             End If
         Catch ex As Exception
+            Dim oLog As New LogFileFunction
+            oLog.WriteLog(terminalId, LogFileFunction.LogType.ErrorLog, "CommonModel", "CheckLogin", ex.ToString)
+            retData.ErrorHandle = MessageFunction.FunctionError.Exception
         Finally
             ' DisConnectCache
             pimCacheFunction.DisConnectCache(terminalId)
         End Try
 
-        ' Reached only when the connection opened. The defaults from above are returned unchanged.
+        ' Reached when the connection opened, with the defaults from above unchanged, or after an
+        ' exception, with ErrorHandle 99.
         Return retData
     End Function
 #End Region

@@ -110,7 +110,7 @@ Public Class CryptoFunction
             Next
         Else
             j = 0
-            For i = newSize To bytes.Length - 1
+            For i = 0 To bytes.Length - 1
                 newArray(j) = CType(newArray(j) Xor bytes(i), Byte)
                 j += 1
                 If newArray.Length <= j Then j = 0

@@ -32,6 +32,7 @@ Public Class LogFileFunction
     Private debugMode As Boolean = False
 
     Private hostIPAddress As String
+    Private Shared ReadOnly WriteLock As New Object
 #End Region
 
 #Region "公開プロパティ"
@@ -177,98 +178,101 @@ Public Class LogFileFunction
         '========================================
         ' 書式設定
         '========================================
-        ' 設定オブジェクトの生成(既存のログインスタンスの再利用を無効にする)
-        nLogConfig = New NLog.Config.LoggingConfiguration
-        ' ファイル用ターゲットの生成
-        nTargetFile = New NLog.Targets.FileTarget
-        ' ログファイルのパス指定
-        nTargetFile.FileName = fullSaveFilePath
-        ' ファイルのレイアウト
-        nTargetFile.Layout = "${message}"
-        ' ファイルを開いたままにする
-        nTargetFile.KeepFileOpen = True
-        ' 複数プロセスの書き込みを有効にする
-        nTargetFile.ConcurrentWrites = True
-        ' ターゲットの追加
-        nLogConfig.AddTarget("fileTarget", nTargetFile)
-        ' デフォルトのルールの追加
-        nLogConfig.LoggingRules.Add(New NLog.Config.LoggingRule("Logger", NLog.LogLevel.Trace, nTargetFile))
-        ' 設定の登録
-        NLog.LogManager.Configuration = nLogConfig
-        ' ロガーの生成
-        nLogger = NLog.LogManager.GetLogger("Logger")
+        ' NLog has one global configuration, so one call at a time sets it and writes.
+        SyncLock WriteLock
+            ' 設定オブジェクトの生成(既存のログインスタンスの再利用を無効にする)
+            nLogConfig = New NLog.Config.LoggingConfiguration
+            ' ファイル用ターゲットの生成
+            nTargetFile = New NLog.Targets.FileTarget
+            ' ログファイルのパス指定
+            nTargetFile.FileName = fullSaveFilePath
+            ' ファイルのレイアウト
+            nTargetFile.Layout = "${message}"
+            ' ファイルを開いたままにする
+            nTargetFile.KeepFileOpen = True
+            ' 複数プロセスの書き込みを有効にする
+            nTargetFile.ConcurrentWrites = True
+            ' ターゲットの追加
+            nLogConfig.AddTarget("fileTarget", nTargetFile)
+            ' デフォルトのルールの追加
+            nLogConfig.LoggingRules.Add(New NLog.Config.LoggingRule("Logger", NLog.LogLevel.Trace, nTargetFile))
+            ' 設定の登録
+            NLog.LogManager.Configuration = nLogConfig
+            ' ロガーの生成
+            nLogger = NLog.LogManager.GetLogger("Logger")
 
-        Try
-            ' The header row is written only when the day's file does not yet exist, so it appears
-            ' once, at the top of each file.
-            If Not File.Exists(fullSaveFilePath) Then
-                ' ファイルが存在しない場合は項目タイトル行を書き込む
-                Dim titlesb As New System.Text.StringBuilder
-                titlesb.Append("端末識別ID")
-                titlesb.Append(DELIMTER_CHR)
-                titlesb.Append("ｻｰﾊﾞIP")
-                titlesb.Append(DELIMTER_CHR)
-                titlesb.Append("種別")
-                titlesb.Append(DELIMTER_CHR)
-                titlesb.Append("日時")
-                titlesb.Append(DELIMTER_CHR)
-                titlesb.Append("ﾌﾟﾛｸﾞﾗﾑID")
-                titlesb.Append(DELIMTER_CHR)
-                titlesb.Append("関数名")
-                titlesb.Append(DELIMTER_CHR)
-                titlesb.Append("メッセージ")
+            Try
+                ' The header row is written only when the day's file does not yet exist, so it appears
+                ' once, at the top of each file.
+                If Not File.Exists(fullSaveFilePath) Then
+                    ' ファイルが存在しない場合は項目タイトル行を書き込む
+                    Dim titlesb As New System.Text.StringBuilder
+                    titlesb.Append("端末識別ID")
+                    titlesb.Append(DELIMTER_CHR)
+                    titlesb.Append("ｻｰﾊﾞIP")
+                    titlesb.Append(DELIMTER_CHR)
+                    titlesb.Append("種別")
+                    titlesb.Append(DELIMTER_CHR)
+                    titlesb.Append("日時")
+                    titlesb.Append(DELIMTER_CHR)
+                    titlesb.Append("ﾌﾟﾛｸﾞﾗﾑID")
+                    titlesb.Append(DELIMTER_CHR)
+                    titlesb.Append("関数名")
+                    titlesb.Append(DELIMTER_CHR)
+                    titlesb.Append("メッセージ")
 
-                nLogger.Info(titlesb.ToString)
-                If Not titlesb Is Nothing Then
-                    titlesb = Nothing
+                    nLogger.Info(titlesb.ToString)
+                    If Not titlesb Is Nothing Then
+                        titlesb = Nothing
+                    End If
                 End If
-            End If
 
-            Dim sb As New System.Text.StringBuilder
-            sb.Append(terminalID)
-            sb.Append(DELIMTER_CHR)
-            sb.Append(hostIPAddress)
-            sb.Append(DELIMTER_CHR)
+                Dim sb As New System.Text.StringBuilder
+                sb.Append(terminalID)
+                sb.Append(DELIMTER_CHR)
+                sb.Append(hostIPAddress)
+                sb.Append(DELIMTER_CHR)
 
-            Select Case logType
-                Case LogFileFunction.LogType.ErrorLog : sb.Append("ERR")
-                Case LogFileFunction.LogType.TraceLog : sb.Append("TRC")
-                Case LogFileFunction.LogType.OperationLog : sb.Append("OPE")
-                Case LogFileFunction.LogType.DebugLog : sb.Append("DBG")
-                ' A value outside the enum passes all the checks above and gets an empty type
-                ' column.
-                Case Else : sb.Append("")
-            End Select
+                Select Case logType
+                    Case LogFileFunction.LogType.ErrorLog : sb.Append("ERR")
+                    Case LogFileFunction.LogType.TraceLog : sb.Append("TRC")
+                    Case LogFileFunction.LogType.OperationLog : sb.Append("OPE")
+                    Case LogFileFunction.LogType.DebugLog : sb.Append("DBG")
+                    ' A value outside the enum passes all the checks above and gets an empty type
+                    ' column.
+                    Case Else : sb.Append("")
+                End Select
 
-            sb.Append(DELIMTER_CHR)
-            sb.Append(strNow)
-            sb.Append(DELIMTER_CHR)
-            sb.Append(programID)
-            sb.Append(DELIMTER_CHR)
-            sb.Append(functionName)
-            sb.Append(DELIMTER_CHR)
-            ' CR and LF are removed so that each entry stays on one line of the tab-separated
-            ' file.
-            sb.Append(message.Replace(vbCr, "").Replace(vbLf, ""))
+                sb.Append(DELIMTER_CHR)
+                sb.Append(strNow)
+                sb.Append(DELIMTER_CHR)
+                sb.Append(programID)
+                sb.Append(DELIMTER_CHR)
+                sb.Append(functionName)
+                sb.Append(DELIMTER_CHR)
+                ' CR and LF are removed so that each entry stays on one line of the tab-separated
+                ' file.
+                sb.Append(message.Replace(vbCr, "").Replace(vbLf, ""))
 
-            nLogger.Info(sb.ToString)
-            If Not sb Is Nothing Then
-                sb = Nothing
-            End If
+                nLogger.Info(sb.ToString)
+                If Not sb Is Nothing Then
+                    sb = Nothing
+                End If
 
-        Catch ex As Exception
+            Catch ex As Exception
 
-        Finally
-            ' 後処理
-            NLog.LogManager.ReconfigExistingLoggers()
-            If Not nLogger Is Nothing Then nLogger = Nothing
-            If Not nLogConfig Is Nothing Then nLogConfig = Nothing
-            If Not nTargetFile Is Nothing Then
-                ' ファイルログ用ターゲットの破棄
-                nTargetFile.Dispose()
-                nTargetFile = Nothing
-            End If
-        End Try
+            Finally
+                ' 後処理
+                NLog.LogManager.ReconfigExistingLoggers()
+                If Not nLogger Is Nothing Then nLogger = Nothing
+                If Not nLogConfig Is Nothing Then nLogConfig = Nothing
+                If Not nTargetFile Is Nothing Then
+                    ' ファイルログ用ターゲットの破棄
+                    nTargetFile.Dispose()
+                    nTargetFile = Nothing
+                End If
+            End Try
+        End SyncLock
     End Sub
 #End Region
 

@@ -173,6 +173,7 @@ Public Class LoginFunction
             If password = String.Empty Then
                 baseFactory = CacheFunction.Factory.Static("Cm.License")
                 _PasswordResetUser = baseFactory.CheckPasswordResetTargetUser(userId)
+                CacheFunction.ReleaseObject(baseFactory)
                 If _PasswordResetUser = 1 And deviceType = 1 Then
                     'スマートフォンの場合、初期パスワードでログインさせる
                     password_strCash = String.Empty
@@ -291,6 +292,7 @@ Public Class LoginFunction
             logger.WriteLog(terminalId, LogFileFunction.LogType.OperationLog, "LoginFunction", "Logout", "GetEnvironmentSetupData=" + useImServer)
             If useImServer = "1" AndAlso CacheFunction.ImConnectCache(sessionId, terminalId) = True Then
                 logger.WriteLog(terminalId, LogFileFunction.LogType.OperationLog, "LoginFunction", "Logout", "統合管理Server接続完了")
+                CacheFunction.ReleaseObject(baseFactory)
                 baseFactory = CacheFunction.ImFactory.Static("ImMst.WorkGlobalName")
 
                 'ワーキンググローバルの全情報削除

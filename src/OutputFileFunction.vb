@@ -188,14 +188,14 @@ ExitFunction:
 
             _TempFileFullName = System.IO.Path.Combine(_TempFilePath, fileName)
 
+            If Not CsvFile Is Nothing Then
+                CsvFileClose()
+            End If
+
             System.IO.File.Delete(_TempFileFullName)
 
             ' Characters with no Shift_JIS code are replaced rather than raising an error.
             encoding = System.Text.Encoding.GetEncoding("Shift_JIS")
-
-            If Not CsvFile Is Nothing Then
-                CsvFileClose()
-            End If
 
             CsvFile = New System.IO.StreamWriter(_TempFileFullName, False, encoding)
 

@@ -272,7 +272,7 @@ Public Class SchemaFileUpload
 
     ''' <summary>
     ''' Result of GetUrlCheck. Status is True only when a response was received. errres holds the
-    ''' last error response for an HTTP error status.
+    ''' last error response, already closed, for an HTTP error status.
     ''' </summary>
     Public Structure checkResult
         Public Status As Boolean
@@ -352,6 +352,7 @@ Public Class SchemaFileUpload
                             "SchemaFileUpload",
                              "GetUrlCheck",
                              "HTTPプロトコルエラー(" & i.ToString & ":" & retVal.errres.StatusDescription.ToString)
+                        retVal.errres.Close()
                         If IsNothing(res) = False Then
                             retVal.ResponseUri = res.ResponseUri
                             retVal.StatusCode = res.StatusCode

@@ -285,9 +285,9 @@ Public Class WebClientFunction
                 ' A new control connection is used per attempt, so a failed attempt does not leave
                 ' a reused session behind.
                 FtpWebRequest.KeepAlive = False
-                ' UseBinary = False asks FtpWebRequest for an ASCII (TYPE A) transfer instead of
-                ' binary.
-                FtpWebRequest.UseBinary = False
+                ' UseBinary = True asks FtpWebRequest for a binary (TYPE I) transfer, so the bytes
+                ' arrive unchanged.
+                FtpWebRequest.UseBinary = True
 
                 ' Only the value 0 selects active mode. Any other configured value, including the
                 ' default 1, means passive.
@@ -804,7 +804,7 @@ Public Class WebClientFunction
     Private Function GetImageServerRoot(ByVal intImageType As Integer) As String
 
         ' Uses its own CacheFunction, separate from the field, and always disconnects it. A failed
-        ' connect or any exception is swallowed and yields "0", so the path then contains "/0" as
+        ' connect or any exception (which is logged) yields "0", so the path then contains "/0" as
         ' its root.
         Dim LogFileFunction As New LogFileFunction
         Dim CacheFunction As New CacheFunction
@@ -830,6 +830,7 @@ Public Class WebClientFunction
 
         Catch ex As Exception
             '処理継続
+            LogFileFunction.WriteLog(_TerminalId, LogType.ErrorLog, "WebClientFunction", "GetImageServerRoot", ex.ToString)
         Finally
             If CacheFunction IsNot Nothing Then CacheFunction.DisConnectCache(_TerminalId)
             If ResultObject IsNot Nothing Then CacheFunction.ReleaseObject(ResultObject)
@@ -917,6 +918,8 @@ Public Class WebClientFunction
                 FtpWebRequest.Method = "DELE"
                 Try
                     FtpWebResponse = CType(FtpWebRequest.GetResponse(), FtpWebResponse)
+                    FtpWebResponse.Close()
+                    FtpWebResponse = Nothing
                 Catch ex As WebException
                     LogFileFunction.WriteLog(_TerminalId, LogType.ErrorLog, "WebClientFunction", "Not Found:", strRemoteFileName)
                 End Try

@@ -1,4 +1,4 @@
-' Each WriteLog sets NLog's one global configuration, so tests that log must not run at once.
+' The tests share the local servers' ports and the stand-in's data, so they must not run at once.
 <Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>

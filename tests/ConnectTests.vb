@@ -43,4 +43,11 @@ Public Class ConnectTests
         Assert.Equal(CInt(CacheFunction.ErrorStatus.LicenseOver), refusal.LoginCheckResult.ErrorHandle)
         Assert.Equal("ライセンス数の上限を超えています。しばらくしてから再度ログインしてください。", refusal.LoginCheckResult.ErrMsgInfo.Message)
     End Sub
+
+    <Fact>
+    Public Sub GetDepartmentRightReturnsTheRefusal()
+        Dim right As ResultModel = New CommonModel().GetDepartmentRight("S-RIGHT", "Right", "T-RIGHT", "u001", "01", "20261216")
+        Assert.Equal(CInt(CacheFunction.ErrorStatus.LicenseOver), right.MessageInfo.ErrorHandle)
+        Assert.Equal("ライセンス数の上限を超えています。しばらくしてから再度ログインしてください。", right.MessageInfo.ErrMsgInfo.Message)
+    End Sub
 End Class

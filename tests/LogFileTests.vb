@@ -29,6 +29,22 @@ Public Class LogFileTests
     End Sub
 
     <Fact>
+    Public Sub WritersAtOnceKeepToTheirOwnFiles()
+        Dim terminals As String() = Enumerable.Range(0, 4).Select(Function(n) "LOG" & Guid.NewGuid().ToString("N")).ToArray()
+        Threading.Tasks.Parallel.ForEach(terminals, Sub(terminalId)
+                                                        Dim log As New WebFunction.LogFileFunction
+                                                        For i As Integer = 1 To 50
+                                                            log.WriteLog(terminalId, WebFunction.LogFileFunction.LogType.ErrorLog, "Prog", "Func", "row " & i)
+                                                        Next
+                                                    End Sub)
+        For Each terminalId As String In terminals
+            Dim lines As String() = File.ReadAllLines(DayFile(terminalId))
+            Assert.Equal(51, lines.Length)
+            Assert.All(lines.Skip(1), Sub(line) Assert.StartsWith(terminalId & vbTab, line))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub ATypeSwitchedOffWritesNothing()
         Dim terminalId As String = "LOG" & Guid.NewGuid().ToString("N")
         Dim log As New WebFunction.LogFileFunction

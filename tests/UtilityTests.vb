@@ -18,7 +18,7 @@ Public Class UtilityTests
     Public Sub QueryStringRoundTripsAndRejectsAWrongLength()
         Dim model As New WebFunction.CommonModel
         Dim data As New SortedDictionary(Of String, String) From {
-            {"TerminalId", "T:01"}, {"LoginSId", "S 1"}, {"Memo", "A&B"}}
+            {"TerminalId", "T:01"}, {"LoginSId", "S 1"}, {"Memo", "A&B"}, {"Code", "x=1"}}
         Dim query As String = model.GetEncryptQueryString(data)
         Dim parts As String() = query.Split("&"c)
         Assert.Equal(2, parts.Length)
@@ -26,10 +26,11 @@ Public Class UtilityTests
         Dim cipher As String = parts(1).Substring(2)
 
         Dim table As Hashtable = model.GetDcryptQueryString(length, cipher)
-        Assert.Equal(3, table.Count)
+        Assert.Equal(4, table.Count)
         Assert.Equal("T:01", table("TerminalId"))
         Assert.Equal("S 1", table("LoginSId"))
         Assert.Equal("A＆B", table("Memo"))
+        Assert.Equal("x=1", table("Code"))
 
         Assert.Empty(model.GetDcryptQueryString(length + 1, cipher))
     End Sub

@@ -43,7 +43,10 @@ Public Class WebClientTests
             Assert.Equal("schema archive", File.ReadAllText(Path.Combine(server.Root, "a/b/name.txt")))
             Assert.Contains("/a/b/name.txt", CacheActiveX.Server.Nt.UploadData.Journal)
 
+            Dim binary As Byte() = {&H89, &H50, 13, 10, 26, 10, 0, 255}
+            File.WriteAllBytes(local, binary)
             Assert.True(client.UpLoadFile(local, "/a/b/second.txt"))
+            Assert.Equal(binary, File.ReadAllBytes(Path.Combine(server.Root, "a/b/second.txt")))
             Assert.True(client.DeleteRemoteFile({"/a/b/name.txt", "/a/b/second.txt"}))
             Assert.Empty(Directory.GetFiles(Path.Combine(server.Root, "a/b")))
             Assert.True(client.DeleteRemoteDirectory("/a/b/"))
