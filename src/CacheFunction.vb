@@ -265,7 +265,7 @@ Public Class CacheFunction
 
         If conCache = True Then
             'サーバー、ポート、ネームスペースの設定
-            writeLog.WriteLog(terminalId, 1, "CacheFunction", "ConnectCache", "接続:" + connectServerName + "[" + connectPortNo + "]:" + connectNameSpace)
+            writeLog.WriteLog(terminalId, LogFileFunction.LogType.TraceLog, "CacheFunction", "ConnectCache", "接続:" + connectServerName + "[" + connectPortNo + "]:" + connectNameSpace)
             _ServerName = connectServerName
             _PortNo = connectPortNo
             _NameSpace = connectNameSpace
@@ -279,7 +279,7 @@ Public Class CacheFunction
                 writeLog.WriteLog(terminalId, LogFileFunction.LogType.TraceLog, "CacheFunction", "ConnectCache", "ﾊﾟﾗﾒｰﾀｴﾗｰ")
             Else
                 'ログに接続失敗のメッセージを書き込む
-                writeLog.WriteLog(terminalId, 1, "CacheFunction", "ConnectCache", "接続失敗:" + connectServerName + "[" + connectPortNo + "]:" + connectNameSpace)
+                writeLog.WriteLog(terminalId, LogFileFunction.LogType.TraceLog, "CacheFunction", "ConnectCache", "接続失敗:" + connectServerName + "[" + connectPortNo + "]:" + connectNameSpace)
             End If
             _ServerName = String.Empty
             _PortNo = String.Empty

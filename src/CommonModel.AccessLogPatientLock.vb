@@ -341,10 +341,10 @@ Partial Public Class CommonModel
         Catch ex As Exception
             logfunc.WriteLog(piTerminalId, LogFileFunction.LogType.ErrorLog, "CommonModel", "GetInPatientDepartment", ex.ToString())
             msg = New MessageFunction(cache_func)
-            msg.GetMessage(piSessionId, piTerminalId, "WebFunction", 99, ex.ToString)
+            msg.GetMessage(piSessionId, piTerminalId, "WebFunction", ERROR99, ex.ToString)
             ' 99 marks an unexpected exception, and the message text comes from the message table
             ' for that code.
-            result.MessageInfo.ErrorHandle = 99
+            result.MessageInfo.ErrorHandle = ERROR99
             result.MessageInfo.ErrMsgInfo = msg.MessageInfo
             msg = Nothing
         Finally
@@ -456,10 +456,10 @@ Partial Public Class CommonModel
         Catch ex As Exception
             logfunc.WriteLog(piTerminalId, LogFileFunction.LogType.ErrorLog, "CommonModel", "GetMessageBoardCount", ex.Message & ex.ToString)
             msg = New MessageFunction(cache_func)
-            msg.GetMessage(piSessionId, piTerminalId, "WebFunction", 99, ex.Message & ex.ToString)
+            msg.GetMessage(piSessionId, piTerminalId, "WebFunction", ERROR99, ex.Message & ex.ToString)
             msgboardresult.ErrorMessageInfo.ErrMsgInfo = msg.MessageInfo
             ' 99 marks an exception, matching the code used in GetInPatientDepartment.
-            msgboardresult.ErrorMessageInfo.ErrorHandle = 99
+            msgboardresult.ErrorMessageInfo.ErrorHandle = ERROR99
         Finally
             cache_func.DisConnectCache(piTerminalId)
             If (ret IsNot Nothing) Then

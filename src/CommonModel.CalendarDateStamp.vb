@@ -68,11 +68,11 @@ Partial Public Class CommonModel
             '-----------------------------------------------------
             'エラーハンドル設定
             '-----------------------------------------------------
-            msgInfo.ErrorHandle = 99
+            msgInfo.ErrorHandle = ERROR99
             ' Every unexpected error is returned in this fixed shape: handle 99, message id "99",
             ' the full exception text, an error icon and a single OK button.
             msgInfo.ErrMsgInfo.SubId = "WebFunction"
-            msgInfo.ErrMsgInfo.MsgId = CStr(99)
+            msgInfo.ErrMsgInfo.MsgId = CStr(ERROR99)
             msgInfo.ErrMsgInfo.Message = ex.Message & ex.ToString
             msgInfo.ErrMsgInfo.MessageType = MessageInfo.MsgType.Normal
             msgInfo.ErrMsgInfo.FontSize = MessageInfo.FontSizeType.Normal
@@ -531,7 +531,7 @@ Partial Public Class CommonModel
             ' An empty result string from SaveStamp is treated as a failed update and reported as
             ' error 99 with the fixed update-failure text.
             If saveResult.Result.Length = 0 Then
-                saveResult.MessageInfo.ErrorHandle = 99
+                saveResult.MessageInfo.ErrorHandle = ERROR99
 
                 Dim msgClass As New MessageFunction(cacheFnc)
                 msgClass.GetMessage(sessionId, terminalId, "WebFunction", saveResult.MessageInfo.ErrorHandle, "<更新失敗>")
@@ -552,7 +552,7 @@ Partial Public Class CommonModel
             '-----------------------------------------------------
             'エラーハンドル設定
             '-----------------------------------------------------
-            saveResult.MessageInfo.ErrorHandle = 99
+            saveResult.MessageInfo.ErrorHandle = ERROR99
 
             Dim msgClass As New MessageFunction(cacheFnc)
             ' The exception text is wrapped in angle brackets to match the "<...>" form used for
@@ -676,9 +676,9 @@ Partial Public Class CommonModel
 
             ' The message is fetched through the same connection before the Finally block
             ' disconnects it.
-            msgClass.GetMessage(piSessionId, piTerminalId, "WebFunction", CStr(99), ex.Message & ex.ToString)
+            msgClass.GetMessage(piSessionId, piTerminalId, "WebFunction", CStr(ERROR99), ex.Message & ex.ToString)
 
-            resultModel.LoginCheckResult.ErrorHandle = 99
+            resultModel.LoginCheckResult.ErrorHandle = ERROR99
             resultModel.LoginCheckResult.ErrMsgInfo = msgClass.MessageInfo
 
         Finally

@@ -84,10 +84,10 @@ Partial Public Class CommonModel
                 ' Only a result of exactly 1 counts as granted. Any other number sets ErrorHandle
                 ' 16. A result that CDbl cannot convert throws and is reported as 99 instead.
                 Dim oMessage As New MessageFunction(cacheFunc)
-                oMessage.GetMessage(piSessionId, piTerminalId, "WebFunction", 16, " ")
+                oMessage.GetMessage(piSessionId, piTerminalId, "WebFunction", ERROR16, " ")
 
                 retValue.MessageInfo.ErrMsgInfo = oMessage.MessageInfo
-                retValue.MessageInfo.ErrorHandle = 16
+                retValue.MessageInfo.ErrorHandle = ERROR16
             End If
 
         Catch ex As Exception
@@ -95,10 +95,10 @@ Partial Public Class CommonModel
             logFile.WriteLog(piTerminalId, LogFileFunction.LogType.ErrorLog, "CommonModel", "GetTransRight", ex.Message + ex.ToString)
             ' The message is looked up before Finally disconnects, so a connection opened above is
             ' still usable here.
-            retValue.MessageInfo.ErrorHandle = 99
+            retValue.MessageInfo.ErrorHandle = ERROR99
 
             Dim oMessage As New MessageFunction(cacheFunc)
-            oMessage.GetMessage(piSessionId, piTerminalId, "WebFunction", 99, ex.Message + ex.ToString)
+            oMessage.GetMessage(piSessionId, piTerminalId, "WebFunction", ERROR99, ex.Message + ex.ToString)
 
             retValue.MessageInfo.ErrMsgInfo = oMessage.MessageInfo
 
@@ -196,19 +196,19 @@ Partial Public Class CommonModel
             If CDbl(retValue.Result) <> 1 Then
 
                 Dim oMessage As New MessageFunction(cacheFunc)
-                oMessage.GetMessage(piSessionId, piTerminalId, "WebFunction", 16, "")
+                oMessage.GetMessage(piSessionId, piTerminalId, "WebFunction", ERROR16, "")
 
                 retValue.MessageInfo.ErrMsgInfo = oMessage.MessageInfo
-                retValue.MessageInfo.ErrorHandle = 16
+                retValue.MessageInfo.ErrorHandle = ERROR16
             End If
 
         Catch ex As Exception
             '例外時処理
             logFile.WriteLog(piTerminalId, LogFileFunction.LogType.ErrorLog, "CommonModel", "GetFuncRight", ex.Message + ex.ToString)
-            retValue.MessageInfo.ErrorHandle = 99
+            retValue.MessageInfo.ErrorHandle = ERROR99
 
             Dim oMessage As New MessageFunction(cacheFunc)
-            oMessage.GetMessage(piSessionId, piTerminalId, "WebFunction", 99, ex.Message + ex.ToString)
+            oMessage.GetMessage(piSessionId, piTerminalId, "WebFunction", ERROR99, ex.Message + ex.ToString)
 
             retValue.MessageInfo.ErrMsgInfo = oMessage.MessageInfo
 
@@ -288,19 +288,19 @@ Partial Public Class CommonModel
             If CDbl(retValue.Result) <> 1 Then
 
                 Dim oMessage As New MessageFunction(piCacheFunction)
-                oMessage.GetMessage(piSessionId, piTerminalId, "WebFunction", 16, "")
+                oMessage.GetMessage(piSessionId, piTerminalId, "WebFunction", ERROR16, "")
 
                 retValue.MessageInfo.ErrMsgInfo = oMessage.MessageInfo
-                retValue.MessageInfo.ErrorHandle = 16
+                retValue.MessageInfo.ErrorHandle = ERROR16
             End If
 
         Catch ex As Exception
             '例外時処理
             logFile.WriteLog(piTerminalId, LogFileFunction.LogType.ErrorLog, "CommonModel", "GetFuncRight", ex.Message + ex.ToString)
-            retValue.MessageInfo.ErrorHandle = 99
+            retValue.MessageInfo.ErrorHandle = ERROR99
 
             Dim oMessage As New MessageFunction(piCacheFunction)
-            oMessage.GetMessage(piSessionId, piTerminalId, "WebFunction", 99, ex.Message + ex.ToString)
+            oMessage.GetMessage(piSessionId, piTerminalId, "WebFunction", ERROR99, ex.Message + ex.ToString)
 
             retValue.MessageInfo.ErrMsgInfo = oMessage.MessageInfo
 
@@ -396,19 +396,19 @@ Partial Public Class CommonModel
             If CDbl(retValue.Result) <> 1 Then
 
                 Dim oMessage As New MessageFunction(cacheFunc)
-                oMessage.GetMessage(piSessionId, piTerminalId, "WebFunction", 16, "")
+                oMessage.GetMessage(piSessionId, piTerminalId, "WebFunction", ERROR16, "")
 
                 retValue.MessageInfo.ErrMsgInfo = oMessage.MessageInfo
-                retValue.MessageInfo.ErrorHandle = 16
+                retValue.MessageInfo.ErrorHandle = ERROR16
             End If
 
         Catch ex As Exception
             '例外時処理
             logFile.WriteLog(piTerminalId, LogFileFunction.LogType.ErrorLog, "CommonModel", "GetFuncRightWithDep", ex.Message + ex.ToString)
-            retValue.MessageInfo.ErrorHandle = 99
+            retValue.MessageInfo.ErrorHandle = ERROR99
 
             Dim oMessage As New MessageFunction(cacheFunc)
-            oMessage.GetMessage(piSessionId, piTerminalId, "WebFunction", 99, ex.Message + ex.ToString)
+            oMessage.GetMessage(piSessionId, piTerminalId, "WebFunction", ERROR99, ex.Message + ex.ToString)
 
             retValue.MessageInfo.ErrMsgInfo = oMessage.MessageInfo
 
@@ -512,10 +512,10 @@ Partial Public Class CommonModel
             logFile.WriteLog(piTerminalId, LogFileFunction.LogType.ErrorLog, "CommonModel", "GetFuncRightAll", ex.Message + ex.ToString)
             ' A failure partway through the loop keeps the items already added, so the list can be
             ' partly filled while ErrorHandle is 99.
-            retValue.MessageInfo.ErrorHandle = 99
+            retValue.MessageInfo.ErrorHandle = ERROR99
 
             Dim oMessage As New MessageFunction(cacheFunc)
-            oMessage.GetMessage(piSessionId, piTerminalId, "WebFunction", 99, ex.Message + ex.ToString)
+            oMessage.GetMessage(piSessionId, piTerminalId, "WebFunction", ERROR99, ex.Message + ex.ToString)
 
             retValue.MessageInfo.ErrMsgInfo = oMessage.MessageInfo
 
@@ -590,10 +590,10 @@ Partial Public Class CommonModel
             logFile.WriteLog(piTerminalId, LogFileFunction.LogType.ErrorLog, "CommonModel", "GetCountUnReceived", ex.Message + ex.ToString)
 
             Dim oMessage As New MessageFunction(cacheFunc)
-            oMessage.GetMessage(piSessionId, piTerminalId, "WebFunction", 99, ex.Message + ex.ToString)
+            oMessage.GetMessage(piSessionId, piTerminalId, "WebFunction", ERROR99, ex.Message + ex.ToString)
 
             retValue.ErrorMessageInfo.ErrMsgInfo = oMessage.MessageInfo
-            retValue.ErrorMessageInfo.ErrorHandle = 99
+            retValue.ErrorMessageInfo.ErrorHandle = ERROR99
 
         Finally
             '切断処理
@@ -721,7 +721,7 @@ Partial Public Class CommonModel
             logFile.WriteLog(piTerminalId, LogFileFunction.LogType.ErrorLog, "CommonModel", "GetPostName", ex.Message + ex.ToString)
 
             Dim oMessage As New MessageFunction(cacheFunc)
-            oMessage.GetMessage(piSessionId, piTerminalId, "WebFunction", 99, ex.Message + ex.ToString)
+            oMessage.GetMessage(piSessionId, piTerminalId, "WebFunction", ERROR99, ex.Message + ex.ToString)
 
             Return Nothing
 

@@ -144,7 +144,7 @@ Partial Public Class CommonModel
         Dim lo_MsgInfo As New MessageInfoModel()
         ' Set before connecting so the message lookup below uses 99 as its message ID. A failed
         ' connection overwrites it with the connection's own handle.
-        lo_MsgInfo.ErrorHandle = 99
+        lo_MsgInfo.ErrorHandle = ERROR99
 
         'キャッシュにログオン
         Dim cf As New CacheFunction()
@@ -160,12 +160,12 @@ Partial Public Class CommonModel
             '共通メッセージよりメッセージ情報を取得
             Dim mf As MessageFunction = New MessageFunction(cf)
             mf.GetMessage(piSessionId, piTerminalId, "WebFunction", CStr(lo_MsgInfo.ErrorHandle), piException)
-            lo_MsgInfo.ErrMsgInfo = CType(mf.MessageInfo, MessageInfo)
+            lo_MsgInfo.ErrMsgInfo = mf.MessageInfo
         Catch ex As Exception
             lo_LogFunc.WriteLog(piTerminalId, LogFileFunction.LogType.ErrorLog, "CommonModel", "GetExceptionErrorMessage", ex.ToString())
 
             'メッセージ作成
-            lo_MsgInfo.ErrMsgInfo.MsgId = CStr(99)
+            lo_MsgInfo.ErrMsgInfo.MsgId = CStr(ERROR99)
             ' Used only when the lookup itself fails. The exception text follows an HTML line
             ' break, so the message is meant to be rendered as HTML.
             lo_MsgInfo.ErrMsgInfo.Message = "システムエラーが発生しました。システム管理者へお問い合わせ下さい。<br>" & piException
@@ -238,9 +238,9 @@ Partial Public Class CommonModel
             lo_LogFunc.WriteLog(piTerminalId, LogFileFunction.LogType.ErrorLog, "CommonModel", "GetClassItemList", ex.Message + ex.ToString)
             Dim mf As MessageFunction = New MessageFunction(cf)
             'ROOTメッセージよりメッセージ情報を取得
-            mf.GetMessage(piSessionId, piTerminalId, "WebFunction", CStr(99), ex.Message + ex.ToString)
-            lo_Result.ErrorMessageInfo.ErrMsgInfo = CType(mf.MessageInfo, MessageInfo)
-            lo_Result.ErrorMessageInfo.ErrorHandle = 99
+            mf.GetMessage(piSessionId, piTerminalId, "WebFunction", CStr(ERROR99), ex.Message + ex.ToString)
+            lo_Result.ErrorMessageInfo.ErrMsgInfo = mf.MessageInfo
+            lo_Result.ErrorMessageInfo.ErrorHandle = ERROR99
 
         Finally
 
@@ -307,9 +307,9 @@ Partial Public Class CommonModel
             lo_LogFunc.WriteLog(piTerminalId, LogFileFunction.LogType.ErrorLog, "CommonModel", "GetClassItemList", ex.Message + ex.ToString)
             Dim mf As MessageFunction = New MessageFunction(piCacheFunction)
             'ROOTメッセージよりメッセージ情報を取得
-            mf.GetMessage(piSessionId, piTerminalId, "WebFunction", CStr(99), ex.Message + ex.ToString)
-            lo_Result.ErrorMessageInfo.ErrMsgInfo = CType(mf.MessageInfo, MessageInfo)
-            lo_Result.ErrorMessageInfo.ErrorHandle = 99
+            mf.GetMessage(piSessionId, piTerminalId, "WebFunction", CStr(ERROR99), ex.Message + ex.ToString)
+            lo_Result.ErrorMessageInfo.ErrMsgInfo = mf.MessageInfo
+            lo_Result.ErrorMessageInfo.ErrorHandle = ERROR99
 
         Finally
 
@@ -375,7 +375,7 @@ Partial Public Class CommonModel
             ' MessageInfo is read without calling GetMessage first, so ErrMsgInfo holds whatever
             ' MessageFunction starts with.
             If lvo_err = 0 Then
-                lo_MsgInfo.ErrMsgInfo = CType(mf.MessageInfo, MessageInfo)
+                lo_MsgInfo.ErrMsgInfo = mf.MessageInfo
                 lo_MsgInfo.ErrorHandle = 1
             Else
                 lo_MsgInfo.ErrorHandle = 0
@@ -388,9 +388,9 @@ Partial Public Class CommonModel
             lo_LogFunc.WriteLog(piTerminalId, LogFileFunction.LogType.ErrorLog, "CommonModel", "Lock", ex.Message + ex.ToString)
             'エラーが発生した場合の処理
             mf = New MessageFunction(lo_CF)
-            mf.GetMessage(piSessionId, piTerminalId, "WebFunction", CStr(99), ex.Message + ex.ToString)
-            lo_MsgInfo.ErrMsgInfo = CType(mf.MessageInfo, MessageInfo)
-            lo_MsgInfo.ErrorHandle = 99
+            mf.GetMessage(piSessionId, piTerminalId, "WebFunction", CStr(ERROR99), ex.Message + ex.ToString)
+            lo_MsgInfo.ErrMsgInfo = mf.MessageInfo
+            lo_MsgInfo.ErrorHandle = ERROR99
         Finally
             'キャッシュ切断処理
             lo_CF.DisConnectCache(piTerminalId)
@@ -463,11 +463,11 @@ Partial Public Class CommonModel
             'エラーログの記録
             lo_LogFunc.WriteLog(piTerminalId, LogFileFunction.LogType.ErrorLog, "CommonModel", "ImLock", ex.Message + ex.ToString)
             'エラーが発生した場合の処理
-            lo_MsgInfo.ErrorHandle = 99
+            lo_MsgInfo.ErrorHandle = ERROR99
             ' This message is filled in locally as a single-button "OK" error dialog rather than
             ' looked up through MessageFunction, so it does not depend on the server connection.
             lo_MsgInfo.ErrMsgInfo.SubId = "WebFunction"
-            lo_MsgInfo.ErrMsgInfo.MsgId = CStr(99)
+            lo_MsgInfo.ErrMsgInfo.MsgId = CStr(ERROR99)
             lo_MsgInfo.ErrMsgInfo.Message = ex.Message + ex.ToString
             lo_MsgInfo.ErrMsgInfo.MessageType = MessageInfo.MsgType.Normal
             lo_MsgInfo.ErrMsgInfo.FontSize = MessageInfo.FontSizeType.Normal
@@ -545,7 +545,7 @@ Partial Public Class CommonModel
                     .TerminalId = CStr(lo_Sl(3))
                     .ProcessDate = CStr(lo_Sl(4))
                     .ProcessTime = CStr(lo_Sl(5))
-                    .ErrMsgInfo = CType(mf.MessageInfo, MessageInfo)
+                    .ErrMsgInfo = mf.MessageInfo
                     .ErrorHandle = 1
                 End With
             Else
@@ -559,9 +559,9 @@ Partial Public Class CommonModel
             lo_LogFunc.WriteLog(piTerminalId, LogFileFunction.LogType.ErrorLog, "CommonModel", "LockAndGetLockInfo", ex.Message + ex.ToString)
             'エラーが発生した場合の処理
             mf = New MessageFunction(lo_CF)
-            mf.GetMessage(piSessionId, piTerminalId, "WebFunction", CStr(99), ex.Message + ex.ToString)
-            lo_MsgInfo.ErrMsgInfo = CType(mf.MessageInfo, MessageInfo)
-            lo_MsgInfo.ErrorHandle = 99
+            mf.GetMessage(piSessionId, piTerminalId, "WebFunction", CStr(ERROR99), ex.Message + ex.ToString)
+            lo_MsgInfo.ErrMsgInfo = mf.MessageInfo
+            lo_MsgInfo.ErrorHandle = ERROR99
         Finally
             'キャッシュ切断処理
             lo_CF.DisConnectCache(piTerminalId)
@@ -618,7 +618,7 @@ Partial Public Class CommonModel
             Dim mf As MessageFunction = New MessageFunction(lo_CacheF)
             ' Same mapping as Lock: a 0 return becomes ErrorHandle 1 and any other value 0.
             If lvo_err = 0 Then
-                lo_MsgInfoModel.ErrMsgInfo = CType(mf.MessageInfo, MessageInfo)
+                lo_MsgInfoModel.ErrMsgInfo = mf.MessageInfo
                 lo_MsgInfoModel.ErrorHandle = 1
             Else
                 lo_MsgInfoModel.ErrorHandle = 0
@@ -628,9 +628,9 @@ Partial Public Class CommonModel
             lo_LogFunc.WriteLog(piTerminalId, LogFileFunction.LogType.ErrorLog, "CommonModel", "UnLock", ex.Message + ex.ToString)
             'エラーが発生した場合の処理
             Dim mf As New MessageFunction(lo_CacheF)
-            mf.GetMessage(piSessionId, piTerminalId, "WebFunction", CStr(99), ex.Message + ex.ToString)
-            lo_MsgInfoModel.ErrMsgInfo = CType(mf.MessageInfo, MessageInfo)
-            lo_MsgInfoModel.ErrorHandle = 99
+            mf.GetMessage(piSessionId, piTerminalId, "WebFunction", CStr(ERROR99), ex.Message + ex.ToString)
+            lo_MsgInfoModel.ErrMsgInfo = mf.MessageInfo
+            lo_MsgInfoModel.ErrorHandle = ERROR99
         Finally
             'キャッシュ切断処理
             lo_CacheF.DisConnectCache(piTerminalId)

@@ -487,8 +487,8 @@ Partial Public Class CommonModel
             ' this point.
             Dim messageTarget = New MessageFunction(cache)
             messageTarget.GetMessage(piSessionId, piTerminalId, _
-                   "WebFunction", CStr(99), ex.ToString())
-            retViewCParameterModel.MessageInfo.ErrorHandle = 99
+                   "WebFunction", CStr(ERROR99), ex.ToString())
+            retViewCParameterModel.MessageInfo.ErrorHandle = ERROR99
             retViewCParameterModel.MessageInfo.ErrMsgInfo = messageTarget.MessageInfo
             messageTarget = Nothing
         Finally

@@ -547,7 +547,7 @@ Partial Public Class CommonModel
             retEnvSetupItemDataList.MessageInfo.ErrMsgInfo.Message = wEx.ToString
             ' 99 marks an exception during lookup, apart from connection error handles. A Nothing
             ' input list also throws inside the Try and ends here.
-            retEnvSetupItemDataList.MessageInfo.ErrorHandle = 99
+            retEnvSetupItemDataList.MessageInfo.ErrorHandle = ERROR99
         Finally
             wFnc.ReleaseObject(wEnvFnc)
             wFnc.DisConnectCache(piTerminalId)

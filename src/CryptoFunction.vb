@@ -111,7 +111,7 @@ Public Class CryptoFunction
         Else
             j = 0
             For i = 0 To bytes.Length - 1
-                newArray(j) = CType(newArray(j) Xor bytes(i), Byte)
+                newArray(j) = newArray(j) Xor bytes(i)
                 j += 1
                 If newArray.Length <= j Then j = 0
             Next

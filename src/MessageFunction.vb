@@ -87,7 +87,7 @@ Public Class MessageFunction
             ' In Visual Basic a Nothing string compares equal to String.Empty here, so Nothing
             ' arguments are rejected as well.
             If sessionId = String.Empty OrElse terminalId = String.Empty OrElse subId = String.Empty OrElse msgId = String.Empty Then
-                LogFileFunction.WriteLog(terminalId, CType(1, LogFileFunction.LogType), "MessageFunction", "GetMessage",
+                LogFileFunction.WriteLog(terminalId, LogFileFunction.LogType.TraceLog, "MessageFunction", "GetMessage",
                                         "引数不正:sessionId=" & sessionId & " / terminalId=" & terminalId & " / subId=" & subId & " / msgId=" & msgId)
                 _ErrorHandle = ErrorStatus.ParameterError
                 With Me._MessageInfo
