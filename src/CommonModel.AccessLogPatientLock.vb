@@ -226,15 +226,9 @@ Partial Public Class CommonModel
         '戻り値
         Dim arrRet As String()
         Dim RetStr As String
-        'アクセスログ出力用メソッド呼び出し用
-        Dim ModelObject As New CommonModel
-        '再取得フラグ
-        Dim flgLoopKai As Boolean
-        flgLoopKai = True
         'プロパティ用strCacheVal
         Dim InProg As List(Of String)
         InProg = New List(Of String)
-        Dim para As CacheActiveX.Syslist = Nothing
         Dim ret As Object = Nothing
         Dim i As Integer
         Try
@@ -313,7 +307,6 @@ Partial Public Class CommonModel
                 Exit Try
             End If
 
-            Dim tmpParamName As String = String.Empty
             para = New CacheActiveX.Syslist
             para.add(piDate)
             para.add(piTime)
@@ -372,7 +365,6 @@ Partial Public Class CommonModel
         Dim objLogFunc As LogFileFunction = Nothing
         Dim cache_func As CacheFunction = Nothing
         Dim ret As Object
-        Dim para As CacheActiveX.Syslist = Nothing
 
         ret = Nothing
 

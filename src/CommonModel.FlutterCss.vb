@@ -150,7 +150,6 @@ Partial Public Class CommonModel
             Return ret
         End If
 
-        Dim RetData As New Syslist
         Dim m As New Object
         Dim wRetInt As Integer
         Dim cls As New LogFileFunction

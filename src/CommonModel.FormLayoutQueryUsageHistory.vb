@@ -283,7 +283,6 @@ Partial Public Class CommonModel
         strDecryptQueryString = decObj.Decrypt(strDecryptQueryString)
         ' This length check is the only test the decrypted text passes before it is split.
         If piVal = strDecryptQueryString.Length Then
-            Dim int As Integer = strDecryptQueryString.Length - strDecryptQueryString.Replace("&", "").Length
             Dim strData() As String = strDecryptQueryString.Split(New Char() {"&"c}, StringSplitOptions.RemoveEmptyEntries)
             Dim i As Integer = 0
             Dim strWork() As String

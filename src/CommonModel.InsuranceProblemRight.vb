@@ -216,9 +216,7 @@ Partial Public Class CommonModel
     Dim wkResultList As CacheActiveX.Syslist = Nothing
     Dim wkRecord() As String
     Dim wkProblemDispNoModel As ProblemDispNoModel
-    Dim wkProblemModel As ProblemModel
     Dim objProblem As Object = Nothing
-    Dim wkCount As Integer
     Dim wkDispNo As String
     Dim wkMessageFunction As MessageFunction
 
@@ -232,8 +230,6 @@ Partial Public Class CommonModel
         End With
         Exit Try
       End If
-
-      wkCount = 1
 
       wkSysList = New CacheActiveX.Syslist
 

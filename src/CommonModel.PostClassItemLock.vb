@@ -383,7 +383,6 @@ Partial Public Class CommonModel
 
             lvo_err = 0
         Catch ex As Exception
-            Dim age As Integer = 0
             'エラーログの記録
             lo_LogFunc.WriteLog(piTerminalId, LogFileFunction.LogType.ErrorLog, "CommonModel", "Lock", ex.Message + ex.ToString)
             'エラーが発生した場合の処理
@@ -459,7 +458,6 @@ Partial Public Class CommonModel
 
             lvo_err = 0
         Catch ex As Exception
-            Dim age As Integer = 0
             'エラーログの記録
             lo_LogFunc.WriteLog(piTerminalId, LogFileFunction.LogType.ErrorLog, "CommonModel", "ImLock", ex.Message + ex.ToString)
             'エラーが発生した場合の処理
@@ -554,7 +552,6 @@ Partial Public Class CommonModel
 
             lvo_err = 0
         Catch ex As Exception
-            Dim age As Integer = 0
             'エラーログの記録
             lo_LogFunc.WriteLog(piTerminalId, LogFileFunction.LogType.ErrorLog, "CommonModel", "LockAndGetLockInfo", ex.Message + ex.ToString)
             'エラーが発生した場合の処理

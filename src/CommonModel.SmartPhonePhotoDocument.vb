@@ -89,7 +89,6 @@ Partial Public Class CommonModel
         Dim log As New LogFileFunction
         Dim o As New Object
         Dim sysListTarget As New CacheActiveX.Syslist
-        Dim result As String = String.Empty
         Dim filePath As String
         Try
             o = cache.Factory.Static("Nt.Library")
@@ -453,7 +452,6 @@ Partial Public Class CommonModel
             sysList.Add(piEndFlg)
 
             Dim viewModel As String = String.Empty
-            Dim errorCloud As Integer = -1
             obj = cache.Factory.Static("Od.MethodLibrary")
             viewModel = obj.GetBootViewCParameter(piSessionId, sysList)
 

@@ -137,7 +137,6 @@ Public Class WebClientFunction
         ' Downloads from a full URL in remoteFileName. Callers build it from HttpAddress. Only
         ' timeouts are retried, after _HttpWaitTime ms. Other errors stop at once with False.
         DownLoadFile = False
-        Dim LogFile As New LogFileFunction
         Dim RetStatus As Boolean = False
 
         If _HttpSetting = False Then
@@ -178,7 +177,6 @@ Public Class WebClientFunction
     '*********************************
     Public Function UpLoadFile(ByVal localFileName As String, ByVal remoteFileName As String) As Boolean
         UpLoadFile = False
-        Dim LogFile As New LogFileFunction
         Dim RetStatus As Boolean = False
 
         If _FtpSetting = False Then
@@ -346,7 +344,6 @@ Public Class WebClientFunction
         ' HTTP upload with the same retry rule as DownLoadFile. No timeout is passed to UploadFile
         ' here.
         UpLoadFileHTTP = False
-        Dim LogFile As New LogFileFunction
         Dim RetStatus As Boolean = False
 
         If _HttpSetting = False Then
@@ -815,7 +812,6 @@ Public Class WebClientFunction
         Try
             'キャッシュオブジェクト取得
             If Not CacheFunction.ConnectCache(_SessionId, _TerminalId) Then
-                Dim errStatus As Global.WebFunction.CacheFunction.ErrorStatus = CacheFunction.ErrorHandle
                 Exit Try
             End If
 
