@@ -413,7 +413,7 @@ Public Class CacheFunction
     ' pcodeの変更によりプロパティが参照できない WebCommon.xmlより取得に変更
     Private Sub GetProfileInfo()
 
-        Dim fncProlife As New WebFunction.XmlFileFunction
+        Dim fncProfile As New WebFunction.XmlFileFunction
         Dim writeLog As New LogFileFunction()
         Dim logFolder As String
         Dim commonFolder As String
@@ -428,25 +428,25 @@ Public Class CacheFunction
 
         commonFolder = IO.Path.Combine(IO.Directory.GetParent(IO.Directory.GetParent(logFolder).ToString).ToString, "WebCommon\Settings")
 
-        fncProlife.FilePath = System.IO.Path.Combine(commonFolder, "WebCommon.xml")
+        fncProfile.FilePath = System.IO.Path.Combine(commonFolder, "WebCommon.xml")
 
         'サーバー
-        _ServerName = fncProlife.GetStringValue("Connect", "ServerName", "127.0.0.1")
+        _ServerName = fncProfile.GetStringValue("Connect", "ServerName", "127.0.0.1")
         'ポート
-        _PortNo = fncProlife.GetStringValue("Connect", "PortNo", "1972")
+        _PortNo = fncProfile.GetStringValue("Connect", "PortNo", "1972")
         'ネームスペース
-        _NameSpace = fncProlife.GetStringValue("Connect", "NameSpace", "WATATUMI")
+        _NameSpace = fncProfile.GetStringValue("Connect", "NameSpace", "WATATUMI")
 
         'ライセンスモード
-        licenseIdMode = fncProlife.GetIntValue("Connect", "LicenseID", 1)
+        licenseIdMode = fncProfile.GetIntValue("Connect", "LicenseID", 1)
 
-        retryCount = fncProlife.GetIntValue("Connect", "Retry", 3)
-        sleepTime = fncProlife.GetIntValue("Connect", "SleepTime", 3000)
+        retryCount = fncProfile.GetIntValue("Connect", "Retry", 3)
+        sleepTime = fncProfile.GetIntValue("Connect", "SleepTime", 3000)
 
-        _NatMode = fncProlife.GetStringValue("Connect", "NatMode", "0")
+        _NatMode = fncProfile.GetStringValue("Connect", "NatMode", "0")
 
-        If fncProlife IsNot Nothing Then
-            fncProlife = Nothing
+        If fncProfile IsNot Nothing Then
+            fncProfile = Nothing
         End If
         If writeLog IsNot Nothing Then
             writeLog = Nothing
@@ -574,7 +574,7 @@ Public Class CacheFunction
         Dim writeLog As LogFileFunction
         Dim result As Integer = 0
         Dim license As Object = Nothing
-        Dim fncProlife As New WebFunction.XmlFileFunction
+        Dim fncProfile As New WebFunction.XmlFileFunction
 
         writeLog = New LogFileFunction()
         Try
@@ -588,18 +588,18 @@ Public Class CacheFunction
 
             commonFolder = IO.Path.Combine(IO.Directory.GetParent(IO.Directory.GetParent(logFolder).ToString).ToString, "WebCommon\Settings")
 
-            fncProlife.FilePath = IO.Path.Combine(commonFolder, "WebCommon.xml")
+            fncProfile.FilePath = IO.Path.Combine(commonFolder, "WebCommon.xml")
 
             'サーバー
-            ImServerName = fncProlife.GetStringValue("ImConnect", "ServerName", "127.0.0.1")
+            ImServerName = fncProfile.GetStringValue("ImConnect", "ServerName", "127.0.0.1")
             'ポート
-            ImPortNo = fncProlife.GetStringValue("ImConnect", "PortNo", "1972")
+            ImPortNo = fncProfile.GetStringValue("ImConnect", "PortNo", "1972")
             'ネームスペース
-            ImNameSpace = fncProlife.GetStringValue("ImConnect", "NameSpace", "ManGoIm")
+            ImNameSpace = fncProfile.GetStringValue("ImConnect", "NameSpace", "ManGoIm")
 
-            ImLicenseMode = fncProlife.GetIntValue("ImConnect", "LicenseID", 1)
-            ImRetryCount = fncProlife.GetIntValue("ImConnect", "Retry", 3)
-            ImSleepTime = fncProlife.GetIntValue("ImConnect", "SleepTime", 3000)
+            ImLicenseMode = fncProfile.GetIntValue("ImConnect", "LicenseID", 1)
+            ImRetryCount = fncProfile.GetIntValue("ImConnect", "Retry", 3)
+            ImSleepTime = fncProfile.GetIntValue("ImConnect", "SleepTime", 3000)
 
             'Cache接続パラメタ作成
             Dim connect As String = "cn_iptcp:" + ImServerName + "[" + ImPortNo + "]" + ":" + ImNameSpace
@@ -638,8 +638,8 @@ Public Class CacheFunction
             If writeLog IsNot Nothing Then
                 writeLog = Nothing
             End If
-            If fncProlife IsNot Nothing Then
-                fncProlife = Nothing
+            If fncProfile IsNot Nothing Then
+                fncProfile = Nothing
             End If
         End Try
 

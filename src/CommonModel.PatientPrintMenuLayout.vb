@@ -40,21 +40,21 @@ Partial Public Class CommonModel
             Return baseInfoResult
         End If
 
-        Dim objCacheFuncitonClass As New Object
+        Dim objCacheClass As New Object
         Dim syslist As New CacheActiveX.Syslist
 
         Dim resultInfo As String
         Try
             syslist = New CacheActiveX.Syslist
 
-            objCacheFuncitonClass = cacheFunctionClass.Factory.Static("Pp.Library")
+            objCacheClass = cacheFunctionClass.Factory.Static("Pp.Library")
 
             ' A null or empty mode falls back to "0" before CInt. Any other non-numeric value
             ' makes CInt throw, which is logged and leaves RetState "ERR".
             If piNatMode Is Nothing OrElse piNatMode.Length = 0 Then
                 piNatMode = "0"
             End If
-            resultInfo = objCacheFuncitonClass.GetPatientBaseInfo(piPatientId, CInt(piNatMode), piBaseDate)
+            resultInfo = objCacheClass.GetPatientBaseInfo(piPatientId, CInt(piNatMode), piBaseDate)
 
             ' An empty result writes no log, but RetState still stays "ERR".
             If resultInfo.Length > 0 Then
@@ -90,7 +90,7 @@ Partial Public Class CommonModel
             logClass.WriteLog(piTerminalId, LogFileFunction.LogType.ErrorLog, "CommonModel", "GetPatientInfo", ex.ToString)
         Finally
             'キャッシュオブジェクトの解放
-            cacheFunctionClass.ReleaseObject(objCacheFuncitonClass)
+            cacheFunctionClass.ReleaseObject(objCacheClass)
             cacheFunctionClass.ReleaseObject(syslist)
             ' Every path after a successful connect reaches this disconnect, including the error
             ' path.
@@ -119,13 +119,13 @@ Partial Public Class CommonModel
             Return printFlag
         End If
         'Cache操作クラス
-        Dim objCacheFuncitonClass As New Object
+        Dim objCacheClass As New Object
 
         Try
-            objCacheFuncitonClass = cf.Factory.Static("Mst.PrinterSettings")
+            objCacheClass = cf.Factory.Static("Mst.PrinterSettings")
             ' DeviceType must be numeric for CInt. Any failure returns 0, the same value as a
             ' failed connection. UserId and ApsrvNow are not passed on.
-            printFlag = objCacheFuncitonClass.GetPrintWay(CInt(DeviceType), PrintId)
+            printFlag = objCacheClass.GetPrintWay(CInt(DeviceType), PrintId)
 
         Catch ex As Exception
             logClass.WriteLog(TerminalId, LogFileFunction.LogType.ErrorLog, "CommonModel", "GetPrintWay", ex.ToString)
@@ -133,7 +133,7 @@ Partial Public Class CommonModel
 
         Finally
             'キャッシュオブジェクトの解放
-            cf.ReleaseObject(objCacheFuncitonClass)
+            cf.ReleaseObject(objCacheClass)
             cf.DisConnectCache(TerminalId)
 
             logClass = Nothing
@@ -160,20 +160,20 @@ Partial Public Class CommonModel
             Return saveFlag
         End If
         'Cache操作クラス
-        Dim objCacheFuncitonClass As New Object
+        Dim objCacheClass As New Object
 
         Try
-            objCacheFuncitonClass = cf.Factory.Static("Tp.CommonPrintJnl")
+            objCacheClass = cf.Factory.Static("Tp.CommonPrintJnl")
             ' A result of 0 covers both a failed connection and an exception. DeviceType and
             ' ApsrvNow are not passed on.
-            saveFlag = objCacheFuncitonClass.SaveJnlData(LoginSid, PrintId, PrintKey, TerminalId, UserId, PrintPara)
+            saveFlag = objCacheClass.SaveJnlData(LoginSid, PrintId, PrintKey, TerminalId, UserId, PrintPara)
 
         Catch ex As Exception
             logClass.WriteLog(TerminalId, LogFileFunction.LogType.ErrorLog, "CommonModel", "SaveTpPrintCommonJnl", ex.ToString)
             '本処理失敗
         Finally
             'キャッシュオブジェクトの解放
-            cf.ReleaseObject(objCacheFuncitonClass)
+            cf.ReleaseObject(objCacheClass)
             cf.DisConnectCache(TerminalId)
             logClass = Nothing
 
@@ -269,10 +269,10 @@ Partial Public Class CommonModel
             Return menuContentInfo
         End If
         'Cache操作クラス
-        Dim objCacheFuncitonClass As New Object
+        Dim objCacheClass As New Object
         Try
-            objCacheFuncitonClass = cf.Factory.Static("Mst.ContextMenu")
-            resultInfo = objCacheFuncitonClass.GetMenuContentById(MenuId)
+            objCacheClass = cf.Factory.Static("Mst.ContextMenu")
+            resultInfo = objCacheClass.GetMenuContentById(MenuId)
             ' The table holds a single entry keyed by the requested MenuId. An exception leaves it
             ' empty.
             menuContentInfo.Add(MenuId, resultInfo)
@@ -281,7 +281,7 @@ Partial Public Class CommonModel
             '本処理失敗
         Finally
             'キャッシュオブジェクトの解放
-            cf.ReleaseObject(objCacheFuncitonClass)
+            cf.ReleaseObject(objCacheClass)
             cf.DisConnectCache(TerminalId)
             logClass = Nothing
         End Try
@@ -343,7 +343,7 @@ Partial Public Class CommonModel
 
         Dim layoutList As New CacheActiveX.Syslist
         'Cache操作クラス
-        Dim objCacheFuncitonClass As New Object
+        Dim objCacheClass As New Object
 
         Dim logClass As New LogFileFunction
         Try
@@ -362,8 +362,8 @@ Partial Public Class CommonModel
             layoutList.Add(windowStatus.ToString)
             layoutList.Add(otherInfo)
 
-            objCacheFuncitonClass = cacheFunctionClass.Factory.Static("Cm.Layout")
-            objCacheFuncitonClass.SetData(sessionId, layoutList)
+            objCacheClass = cacheFunctionClass.Factory.Static("Cm.Layout")
+            objCacheClass.SetData(sessionId, layoutList)
 
         Catch ex As Exception
             logClass.WriteLog(terminalId, LogFileFunction.LogType.ErrorLog, "CommonModel", "SetLayout", ex.ToString)
@@ -372,7 +372,7 @@ Partial Public Class CommonModel
         Finally
             'キャッシュオブジェクトの解放
             cacheFunctionClass.ReleaseObject(layoutList)
-            cacheFunctionClass.ReleaseObject(objCacheFuncitonClass)
+            cacheFunctionClass.ReleaseObject(objCacheClass)
             cacheFunctionClass.DisConnectCache(terminalId)
 
             logClass = Nothing
@@ -395,7 +395,7 @@ Partial Public Class CommonModel
 
         Dim layoutList As New CacheActiveX.Syslist
         'Cache操作クラス
-        Dim objCacheFuncitonClass As New Object
+        Dim objCacheClass As New Object
 
         Dim logClass As New LogFileFunction
 
@@ -420,8 +420,8 @@ Partial Public Class CommonModel
                 layoutList.Add(layoutModel.width)
                 layoutList.Add(layoutModel.windowStatus)
                 layoutList.Add(layoutModel.otherInfo)
-                objCacheFuncitonClass = cacheFunctionClass.Factory.Static("Cm.Layout")
-                objCacheFuncitonClass.SetData(sessionId, layoutList)
+                objCacheClass = cacheFunctionClass.Factory.Static("Cm.Layout")
+                objCacheClass.SetData(sessionId, layoutList)
             Next
         Catch ex As Exception
             logClass.WriteLog(terminalId, LogFileFunction.LogType.ErrorLog, "CommonModel", "SetLayoutList", ex.ToString)
@@ -430,7 +430,7 @@ Partial Public Class CommonModel
         Finally
             'キャッシュオブジェクトの解放
             cacheFunctionClass.ReleaseObject(layoutList)
-            cacheFunctionClass.ReleaseObject(objCacheFuncitonClass)
+            cacheFunctionClass.ReleaseObject(objCacheClass)
             cacheFunctionClass.DisConnectCache(terminalId)
 
             logClass = Nothing
@@ -465,7 +465,7 @@ Partial Public Class CommonModel
         Dim layoutOutputList As New CacheActiveX.Syslist
 
         'Cache操作クラス
-        Dim objCacheFuncitonClass As New Object
+        Dim objCacheClass As New Object
 
         Try
             Dim resultInfo As Integer = 0
@@ -476,9 +476,9 @@ Partial Public Class CommonModel
             layoutList.Add(ctrl)
 
             layoutOutputList = New CacheActiveX.Syslist
-            objCacheFuncitonClass = cacheFunctionClass.Factory.Static("Cm.Layout")
+            objCacheClass = cacheFunctionClass.Factory.Static("Cm.Layout")
 
-            resultInfo = objCacheFuncitonClass.GetData(sessionId, layoutList, layoutOutputList)
+            resultInfo = objCacheClass.GetData(sessionId, layoutList, layoutOutputList)
 
             ' Only a result of 1 fills the model. Any other value leaves the layout fields at
             ' their defaults.
@@ -503,7 +503,7 @@ Partial Public Class CommonModel
             'キャッシュオブジェクトの解放
             cacheFunctionClass.ReleaseObject(layoutList)
             cacheFunctionClass.ReleaseObject(layoutOutputList)
-            cacheFunctionClass.ReleaseObject(objCacheFuncitonClass)
+            cacheFunctionClass.ReleaseObject(objCacheClass)
             cacheFunctionClass.DisConnectCache(terminalId)
 
             logClass = Nothing

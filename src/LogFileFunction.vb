@@ -46,7 +46,7 @@ Public Class LogFileFunction
     ''' <remarks></remarks>
     Public Sub New()
         Dim sPath As String
-        Dim iInterNetProfile As Integer
+        Dim iOperationProfile As Integer
         Dim iTraceProfile As Integer
         Dim iErrorProfile As Integer
         Dim iDebugProfile As Integer
@@ -67,10 +67,10 @@ Public Class LogFileFunction
             writePath = xmlFunc.GetStringValue("Log", "SavePath", "C:\Web\Log")
 
             ' オペレーション
-            iInterNetProfile = xmlFunc.GetIntValue("Log", "Operation", 0)
+            iOperationProfile = xmlFunc.GetIntValue("Log", "Operation", 0)
             ' A setting of 0 turns this log type on and any other value turns it off. A missing
             ' key reads as 0, so every type is on by default.
-            If iInterNetProfile = 0 Then
+            If iOperationProfile = 0 Then
                 operationMode = True
             Else
                 operationMode = False

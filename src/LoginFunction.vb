@@ -134,11 +134,11 @@ Public Class LoginFunction
 
             '利用者有無およびパスワード取得
             Dim returnCode As Integer
-            Dim password_strCash As String = String.Empty
+            Dim password_strCache As String = String.Empty
             Dim userName As String = String.Empty
             Dim userFontSize As Integer = 0
             baseFactory = CacheFunction.Factory.Static("Cm.License")
-            returnCode = baseFactory.CheckLoginUser(userId, userName, password_strCash, userFontSize)
+            returnCode = baseFactory.CheckLoginUser(userId, userName, password_strCache, userFontSize)
             CacheFunction.ReleaseObject(baseFactory)
 
             If returnCode = 1 Then
@@ -176,13 +176,13 @@ Public Class LoginFunction
                 CacheFunction.ReleaseObject(baseFactory)
                 If _PasswordResetUser = 1 And deviceType = 1 Then
                     'スマートフォンの場合、初期パスワードでログインさせる
-                    password_strCash = String.Empty
+                    password_strCache = String.Empty
                 End If
             End If
             Dim password_str As String = String.Empty
-            If password_strCash.Length > 0 Then
+            If password_strCache.Length > 0 Then
                 Dim crypto As New CryptoFunction
-                password_str = crypto.Decrypt(password_strCash)
+                password_str = crypto.Decrypt(password_strCache)
                 If crypto IsNot Nothing Then
                     crypto = Nothing
                 End If
