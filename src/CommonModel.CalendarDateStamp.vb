@@ -1,5 +1,4 @@
 Imports System.Security.Cryptography
-Imports WebFunction.ExcelCreator
 
 Partial Public Class CommonModel
 

@@ -1,6 +1,5 @@
 Option Strict Off
 Imports System.Web.Mvc
-Imports WebExe
 Imports System.Web
 
 Partial Public Class CommonModel

@@ -1,6 +1,4 @@
 Imports System.Web
-Imports ExcelCreator.Xlsx.Creator
-Imports ExcelCreator.Shared
 Imports CacheActiveX
 
 Partial Public Class CommonModel

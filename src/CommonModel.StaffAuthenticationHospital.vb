@@ -1,7 +1,3 @@
-Imports ExcelCreator.Shared
-Imports ExcelCreator.Xlsx.Creator.[Interface]
-Imports ExcelCreator.Xlsx.Creator
-
 Imports System.Web
 Imports NLog
 Imports System.Web.Mvc

@@ -1,6 +1,5 @@
 Imports System.Collections.Generic
 Imports CacheActiveX
-Imports ExcelCreator
 
 
 Partial Public Class CommonModel
